@@ -26,7 +26,7 @@ Namespace Omron
 
 #Region "Com Port Routines"
         Private WithEvents SerialPort As SerialPort
-        Private WithEvents InterPacketDelay As RestartableTimer
+        Private WithEvents InterPacketDelay As New RestartableTimer(AddressOf InterPacketDelay_Elapsed)
         ''' <summary>
         ''' Taken from the frame at the head of the queue and copied into DataReceived for replies
         ''' that are not "FA" frames.

@@ -1,0 +1,27 @@
+Namespace ModbusRTU
+''' <summary>
+''' Modbus RTU error check.
+''' </summary>
+Public Class Checksum
+
+    ''' <summary>
+    ''' CRC-16 of Modbus: reflected polynomial &amp;HA001, start &amp;HFFFF. The frame carries it
+    ''' low byte first.
+    ''' </summary>
+    Public Shared Function CalculateCRC16(ByVal data As Byte()) As Integer
+        Dim crc As Integer = &HFFFF
+        For Each b As Byte In data
+            crc = crc Xor b
+            For bit As Integer = 0 To 7
+                If (crc And 1) <> 0 Then
+                    crc = (crc >> 1) Xor &HA001
+                Else
+                    crc >>= 1
+                End If
+            Next
+        Next
+        Return crc
+    End Function
+
+End Class
+End Namespace
