@@ -168,7 +168,7 @@ Public Class ADSforTwinCAT
         ' BitConverter order.
         BitConverter.GetBytes(bytesToRead).CopyTo(readData, 8)
 
-        Dim LocalInvokeID As Integer = SendAMSPacket(Command.ADSReadCommand, readData, invokeID, ownerObjectID)
+        Dim LocalInvokeID As Integer = SendAMSPacket(ADSCommand.Read, readData, invokeID, ownerObjectID)
         Return LocalInvokeID
     End Function
 
@@ -193,7 +193,7 @@ Public Class ADSforTwinCAT
             BitConverter.GetBytes(Convert.ToUInt32(UShort.MaxValue)).CopyTo(sendData, 8)
             BitConverter.GetBytes(Convert.ToUInt32(arr.Length + 1)).CopyTo(sendData, 12)
             arr.CopyTo(sendData, 16)
-            SendAMSPacket(Command.ADSReadWriteCommand, sendData, invokeID, ownerObjectID)
+            SendAMSPacket(ADSCommand.ReadWrite, sendData, invokeID, ownerObjectID)
             ' The first lookup is allowed 25000 ms and later ones 2000 ms. The flag is only set
             ' after a lookup gets a reply.
             If FirstReadCompleted = True Then
@@ -249,7 +249,7 @@ Public Class ADSforTwinCAT
             BitConverter.GetBytes(Convert.ToUInt32(itemGroup(j).Size * itemGroup(j).Elements)).CopyTo(readData, 24 + (j * 12))
         Next
 
-        Return SendAMSPacket(Command.ADSReadWriteCommand, readData, invokeID, ownerObjectID)
+        Return SendAMSPacket(ADSCommand.ReadWrite, readData, invokeID, ownerObjectID)
     End Function
 
     ''' <summary>
@@ -275,7 +275,7 @@ Public Class ADSforTwinCAT
             Throw ee
         End Try
         Try
-            SendAMSPacket(Command.ADSWriteCommand, WriteDataS, invokeID, ownerObjectID)
+            SendAMSPacket(ADSCommand.Write, WriteDataS, invokeID, ownerObjectID)
         Catch ex As Exception
             Throw New PLCDriverException(-23, "SendAMS " & ex.Message)
         End Try
