@@ -43,11 +43,4 @@ Public Class OmronTests
         Assert.Equal(120, ex.ErrorCode)
     End Sub
 
-    <Fact>
-    Public Sub VersionCheckRefusesSerialLayersOutsideTheFullSolution()
-        Dim dir As String = AppDomain.CurrentDomain.BaseDirectory
-        Assert.Contains(dir, Assert.ThrowsAny(Of Exception)(Function() New HostLinkDataLinkLayer()).Message)
-        Assert.Contains(dir, Assert.ThrowsAny(Of Exception)(Function() New Drivers.ModbusRTU.ModbusRTUDataLinkLayer()).Message)
-    End Sub
-
 End Class

@@ -1,0 +1,205 @@
+Imports System.Threading
+Imports SeltaVel.AdvancedHMI.Drivers.Common
+
+''' <summary>
+''' EtherNet/IP encapsulation layer under CIP, over EIPTransport. It registers a session before the
+''' first request, then sends each packet of SendQue in priority order, one in flight at a time,
+''' and raises the reply's data as UnconnectedDataReceived or ConnectedDataReceived.
+''' </summary>
+Public Class EIPEncapsulation
+    Implements IDisposable
+
+    Public Event UnconnectedDataReceived As EventHandler(Of PlcComEventArgs)
+    Public Event ConnectedDataReceived As EventHandler(Of PlcComEventArgs)
+    Public Event ComError As EventHandler(Of PlcComEventArgs)
+    Public Event ConnectionClosed As EventHandler
+
+    ''' <summary>Packets waiting to be sent or answered, under their transaction numbers</summary>
+    Public SendQue As New EIPPriorityQueue
+
+    Private Const RegisterSessionCommand As UInt16 = &H65
+    Private Const SendRRDataCommand As UInt16 = &H6F
+    Private Const SendUnitDataCommand As UInt16 = &H70
+    ''' <summary>Milliseconds to wait for a reply</summary>
+    Private Const ReplyTimeout As Integer = 3000
+
+    Private WithEvents TransportLayer As New EIPTransport
+    Private SessionHandle As UInt32
+    Private SessionRegistered As New AutoResetEvent(False)
+    Private ReplyReceived As New AutoResetEvent(False)
+    Private InFlight As EIPPacket
+    Private SendQueueThread As Thread
+    Private StopThread As Boolean
+    Private SendLock As New Object
+    Private NumberLock As New Object
+    Private LastTransactionNumber As Integer
+
+    ''' <summary>The controller's address, handed to the transport</summary>
+    Public Property IPAddress As String
+        Get
+            Return TransportLayer.IPAddress
+        End Get
+        Set(value As String)
+            TransportLayer.IPAddress = value
+        End Set
+    End Property
+
+#Region "Send"
+
+    ''' <summary>
+    ''' Sends an unconnected message (SendRRData): a null address item and an &amp;HB2 data item.
+    ''' The transaction number travels in the sender context.
+    ''' </summary>
+    Public Sub SendRRData(ByVal data As Byte(), ByVal transactionNumber As Integer, ByVal ownerObjectID As Long)
+        Dim packet As New EIPPacket With {.Command = SendRRDataCommand, .TransactionNumber = transactionNumber, .OwnerObjectID = ownerObjectID}
+        packet.SenderContext = BitConverter.GetBytes(CLng(transactionNumber))
+        QueuePacket(packet, New CommonPacketItem With {.TypeID = 0}, &HB2, data)
+    End Sub
+
+    ''' <summary>
+    ''' Sends a connected message (SendUnitData): an &amp;HA1 address item with the connection ID
+    ''' and an &amp;HB1 data item led by sequenceNumber as the sequence count.
+    ''' </summary>
+    Public Sub SendUnitData(ByVal data As Byte(), ByVal connectionID As UInt32, ByVal sequenceNumber As Integer, ByVal ownerObjectID As Long)
+        Dim packet As New EIPPacket With {.Command = SendUnitDataCommand, .TransactionNumber = sequenceNumber, .OwnerObjectID = ownerObjectID}
+        Dim address As New CommonPacketItem With {.TypeID = &HA1}
+        address.Data.AddRange(BitConverter.GetBytes(connectionID))
+        QueuePacket(packet, address, &HB1, BitConverter.GetBytes(CUShort(sequenceNumber And &HFFFF)).Concat(data).ToArray)
+    End Sub
+
+    ''' <summary>
+    ''' The interface handle and time-out (6 zero bytes) come before the common packet format, so
+    ''' the message's service code stands at CommandSpecificData(16).
+    ''' </summary>
+    Private Sub QueuePacket(ByVal packet As EIPPacket, ByVal address As CommonPacketItem, ByVal dataType As UInt16, ByVal data As Byte())
+        Dim cpf As New CommonPacket
+        cpf.Items.Add(address)
+        Dim item As New CommonPacketItem With {.TypeID = dataType}
+        item.Data.AddRange(data)
+        cpf.Items.Add(item)
+        packet.CommandSpecificData.AddRange(New Byte(5) {})
+        packet.CommandSpecificData.AddRange(cpf.GetBytes)
+        SendQue.EnQueue(packet, packet.TransactionNumber)
+        SyncLock SendLock
+            If SendQueueThread Is Nothing OrElse Not SendQueueThread.IsAlive Then
+                StopThread = False
+                SendQueueThread = New Thread(AddressOf SendQueProcessor) With {.Name = "EIPSendQueProcessor", .IsBackground = True}
+                SendQueueThread.Start()
+            End If
+        End SyncLock
+    End Sub
+
+    Private Sub SendQueProcessor()
+        While Not StopThread
+            Dim packet As EIPPacket = SendQue.Peek
+            If packet Is Nothing Then
+                Thread.Sleep(1)
+                Continue While
+            End If
+            Try
+                If SessionHandle = 0 Then RegisterSession()
+                packet.SessionHandle = SessionHandle
+                InFlight = packet
+                ReplyReceived.Reset()
+                TransportLayer.SendData(packet, True, ReplyTimeout)
+                If Not ReplyReceived.WaitOne(ReplyTimeout) Then
+                    SendQue.DeQueue(packet.TransactionNumber)
+                    OnComError(New PlcComEventArgs(-20, "No response from controller", CUShort(packet.TransactionNumber And &HFFFF), packet.OwnerObjectID))
+                End If
+            Catch ex As PLCDriverException
+                SendQue.DeQueue(packet.TransactionNumber)
+                OnComError(New PlcComEventArgs(If(ex.ErrorCode = 0, -20, ex.ErrorCode), ex.Message, CUShort(packet.TransactionNumber And &HFFFF), packet.OwnerObjectID))
+            End Try
+        End While
+    End Sub
+
+    Private Sub RegisterSession()
+        Dim register As New EIPPacket With {.Command = RegisterSessionCommand}
+        ' Protocol version 1, no options.
+        register.CommandSpecificData.AddRange(New Byte() {1, 0, 0, 0})
+        SessionRegistered.Reset()
+        TransportLayer.SendData(register, True, ReplyTimeout)
+        If Not SessionRegistered.WaitOne(ReplyTimeout) OrElse SessionHandle = 0 Then
+            Throw New PLCDriverException(-20, "No session registered with " & IPAddress)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The next number from 1 to max that no packet in SendQue holds.
+    ''' </summary>
+    Public Function GetNextTransactionNumber(ByVal max As Integer) As Integer
+        SyncLock NumberLock
+            Do
+                LastTransactionNumber = If(LastTransactionNumber >= max, 1, LastTransactionNumber + 1)
+            Loop While SendQue.ContainsKey(LastTransactionNumber)
+            Return LastTransactionNumber
+        End SyncLock
+    End Function
+
+#End Region
+
+#Region "Receive"
+
+    Private Sub TransportLayer_DataReceived(ByVal sender As Object, ByVal e As TCPComEventArgs) Handles TransportLayer.DataReceived
+        Dim reply As New EIPPacket(e.StateObject.data.Take(e.StateObject.CurrentIndex).ToArray)
+        If reply.Command = RegisterSessionCommand Then
+            If reply.Status = 0 Then SessionHandle = reply.SessionHandle
+            SessionRegistered.Set()
+            Return
+        End If
+        Dim request As EIPPacket = InFlight
+        If reply.Status <> 0 Then
+            Finish(request.TransactionNumber)
+            OnComError(New PlcComEventArgs(CInt(reply.Status), "EtherNet/IP encapsulation status " & reply.Status, CUShort(request.TransactionNumber And &HFFFF), request.OwnerObjectID))
+            Return
+        End If
+        Dim cpf As New CommonPacket(reply.CommandSpecificData.Skip(6).ToArray)
+        Dim pending As EIPPacket = Nothing
+        If reply.Command = SendRRDataCommand Then
+            ' The request is found again through the sender context.
+            Dim transactionNumber As Integer = CInt(BitConverter.ToInt64(reply.SenderContext, 0))
+            SendQue.TryGetValue(transactionNumber, pending)
+            Finish(transactionNumber)
+            RaiseEvent UnconnectedDataReceived(Me, New PlcComEventArgs(cpf.FindType(&HB2).Data.ToArray, "", CUShort(transactionNumber), If(pending Is Nothing, 0, pending.OwnerObjectID)))
+        ElseIf reply.Command = SendUnitDataCommand Then
+            ' The connected data starts with the request's sequence count.
+            Dim data As Byte() = cpf.FindType(&HB1).Data.ToArray
+            Dim sequenceNumber As UInt16 = BitConverter.ToUInt16(data, 0)
+            SendQue.TryGetValue(sequenceNumber, pending)
+            Finish(sequenceNumber)
+            RaiseEvent ConnectedDataReceived(Me, New PlcComEventArgs(data.Skip(2).ToArray, "", sequenceNumber, If(pending Is Nothing, 0, pending.OwnerObjectID)))
+        End If
+    End Sub
+
+    Private Sub Finish(ByVal transactionNumber As Integer)
+        SendQue.DeQueue(transactionNumber)
+        ReplyReceived.Set()
+    End Sub
+
+    Private Sub TransportLayer_ComError(ByVal sender As Object, ByVal e As PlcComEventArgs) Handles TransportLayer.ComError
+        OnComError(e)
+    End Sub
+
+    Private Sub TransportLayer_ConnectionClosed(ByVal sender As Object, ByVal e As EventArgs) Handles TransportLayer.ConnectionClosed
+        ' A new connection needs a new session.
+        SessionHandle = 0
+        RaiseEvent ConnectionClosed(Me, e)
+    End Sub
+
+    Protected Overridable Sub OnComError(ByVal e As PlcComEventArgs)
+        RaiseEvent ComError(Me, e)
+    End Sub
+
+#End Region
+
+    Public Sub CloseConnection()
+        TransportLayer.CloseConnection()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        StopThread = True
+        TransportLayer.Dispose()
+        GC.SuppressFinalize(Me)
+    End Sub
+
+End Class
