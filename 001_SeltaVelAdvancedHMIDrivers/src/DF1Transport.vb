@@ -103,13 +103,7 @@ Public Class DF1Transport
         If ChecksumType = ChecksumOptions.Bcc Then
             Return New Byte() {CByte((256 - (data.Sum(Function(b) CInt(b)) And &HFF)) And &HFF)}
         End If
-        Dim crc As Integer = 0
-        For Each b As Byte In data.Concat({ETX})
-            crc = crc Xor b
-            For bit As Integer = 0 To 7
-                crc = If((crc And 1) <> 0, (crc >> 1) Xor &HA001, crc >> 1)
-            Next
-        Next
+        Dim crc As Integer = ModbusRTU.Checksum.CalculateCRC16(data.Concat({ETX}).ToArray, 0)
         Return New Byte() {CByte(crc And &HFF), CByte(crc >> 8)}
     End Function
 

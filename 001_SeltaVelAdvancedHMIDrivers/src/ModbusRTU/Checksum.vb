@@ -6,10 +6,10 @@ Public Class Checksum
 
     ''' <summary>
     ''' CRC-16 of Modbus: reflected polynomial &amp;HA001, start &amp;HFFFF. The frame carries it
-    ''' low byte first.
+    ''' low byte first. DF1 uses the same polynomial from a start of 0.
     ''' </summary>
-    Public Shared Function CalculateCRC16(ByVal data As Byte()) As Integer
-        Dim crc As Integer = &HFFFF
+    Public Shared Function CalculateCRC16(ByVal data As Byte(), Optional ByVal start As Integer = &HFFFF) As Integer
+        Dim crc As Integer = start
         For Each b As Byte In data
             crc = crc Xor b
             For bit As Integer = 0 To 7
