@@ -13,7 +13,11 @@ Public Class ModbusTests
         Dim coil As New ModbusAddress("00005")
         Assert.Equal(New Byte() {5, 0, 4}, coil.GetWritePacket)
         Dim registers As New ModbusAddress("L40001", 2)
-        Assert.Equal(New Byte() {&H10, 0, 0, 0, 2, 8}, registers.GetWritePacket)
+        Assert.Equal(New Byte() {&H10, 0, 0, 0, 4, 8}, registers.GetWritePacket)
+        Dim coils As New ModbusAddress("00020", 10)
+        Assert.Equal(New Byte() {&HF, 0, &H13, 0, &HA, 2}, coils.GetWritePacket)
+        Dim frame As New ModbusPDUFrame(coils.WriteFunctionCode, coils, 1, New Byte() {&HCD, 1})
+        Assert.Equal(New Byte() {&HF, 0, &H13, 0, &HA, 2, &HCD, 1}, frame.GetByteStream)
     End Sub
 
     <Fact>

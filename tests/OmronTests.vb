@@ -12,6 +12,10 @@ Public Class OmronTests
         Assert.Equal("RD", reply.HeaderCode)
         Assert.Equal(0, reply.EndCode)
         Assert.Equal(New Byte() {&H12, &H34, 0, 0}, reply.EncapsulatedData)
+
+        Dim unit12 As New HostLinkFrame(12, "RD", Nothing)
+        Assert.Equal(12, New HostLinkFrame(unit12.GetByteStream).UnitNumber)
+        Assert.Equal(12, New HostLinkFrame(New List(Of Byte)(unit12.GetByteStream)).UnitNumber)
     End Sub
 
     <Fact>

@@ -115,8 +115,8 @@ Namespace Modbus
         Public Sub New(ByVal functionCode As Byte, ByVal address As ModbusAddress, ByVal transactionID As Integer, ByVal data As Byte())
             Me.New(functionCode, address, transactionID)
 
-            If functionCode = 16 Then
-                ' If writing multiple registers, include byte count of the values
+            If functionCode = 15 Or functionCode = 16 Then
+                ' If writing multiple coils or registers, include byte count of the values
                 m_EncapsulatedData.Add(CByte((data.Length)))
             End If
             For i = 0 To data.Length - 1

@@ -218,11 +218,14 @@ Namespace ModbusTCP
         End Function
 
         Public Function GetWritePacket() As Byte()
-            ' Byte count is elements times bits per element divided by 8, so 10 registers of 16
-            ' bits give 20.
+            ' Byte count is elements times bits per element divided by 8, rounded up to whole
+            ' bytes, so 10 registers of 16 bits give 20 and 10 coils give 2. A 32-bit element
+            ' spans two registers, as in GetReadPacket.
+            Dim quantity As Integer = m_NumberOfElements
+            If m_BitsPerElement > 16 Then quantity = m_NumberOfElements * 2
             If m_NumberOfElements > 1 Then
                 Return New Byte() {WriteFunctionCode, m_Element >> 8, CByte(m_Element And 255), _
-               m_NumberOfElements >> 8, CByte(m_NumberOfElements And 255), CByte((m_NumberOfElements * m_BitsPerElement) / 8)}
+               quantity >> 8, CByte(quantity And 255), CByte((m_NumberOfElements * m_BitsPerElement + 7) \ 8)}
 
             Else
                 ' A single write carries only the code and address; no value bytes are added here.

@@ -108,7 +108,7 @@ Public Class HostLinkFrame
             endCodeLoc = Array.IndexOf(data, CByte(&H2A), 0)
 
             If data(0) = &H40 And endCodeLoc > 0 Then
-                m_UnitNumber = Common.CalculationsAndConversions.HexToByte(Convert.ToChar(data(1)) & Convert.ToChar(data(2)))
+                m_UnitNumber = CByte(Convert.ToChar(data(1)) & Convert.ToChar(data(2)))
                 m_HeaderCode = Convert.ToChar(data(3)) & Convert.ToChar(data(4))
                 m_EndCode = Common.CalculationsAndConversions.HexToByte(Convert.ToChar(data(5)) & Convert.ToChar(data(6)))
 
@@ -136,7 +136,7 @@ Public Class HostLinkFrame
             endCodeLoc = data.IndexOf(CByte(&H2A))
 
             If data(0) = &H40 And endCodeLoc > 0 Then
-                m_UnitNumber = Common.CalculationsAndConversions.HexToByte(Convert.ToChar(data(1)) & Convert.ToChar(data(2)))
+                m_UnitNumber = CByte(Convert.ToChar(data(1)) & Convert.ToChar(data(2)))
                 m_HeaderCode = Convert.ToChar(data(3)) & Convert.ToChar(data(4))
                 m_EndCode = Common.CalculationsAndConversions.HexToByte(Convert.ToChar(data(5)) & Convert.ToChar(data(6)))
 
