@@ -70,6 +70,17 @@ Public Class ADSforTwinCATTests
         Dim response As New ADSReadWriteResponse(ReplyData(readID).ToList)
         Assert.Equal(0UI, response.Result)
         Assert.Equal(12.5F, BitConverter.ToSingle(response.EncapsulatedData.ToArray, 0))
+
+        ' A reply longer than 2048 bytes comes back whole.
+        Dim buffer As TcAdsSymbolInfo = Driver.ReadSymbolInfo("MAIN.Buffer", Driver.GetInvokeID, 1)
+        Dim values(CInt(buffer.Size) - 1) As Byte
+        For i As Integer = 0 To values.Length - 1
+            values(i) = CByte(i Mod 251)
+        Next
+        Driver.WriteAny(buffer.IndexGroup, buffer.IndexOffset, values, Driver.GetInvokeID, 1)
+        readID = Driver.GetInvokeID
+        Driver.ReadAny(buffer.IndexGroup, buffer.IndexOffset, values.Length, readID, 1)
+        Assert.Equal(values, New ADSReadWriteResponse(ReplyData(readID).ToList).EncapsulatedData)
     End Sub
 
     <Fact>

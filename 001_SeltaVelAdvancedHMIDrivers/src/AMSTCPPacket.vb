@@ -31,10 +31,6 @@ Public Class AMSTCPPacket
     ''' Parses the first length bytes of a received packet.
     ''' </summary>
     Public Sub New(ByVal data As Byte(), ByVal length As Integer)
-        m_TargetNetID = data.Skip(6).Take(6).ToArray
-        m_TargetPort = BitConverter.ToUInt16(data, 12)
-        m_SourceNetID = data.Skip(14).Take(6).ToArray
-        m_SourcePort = BitConverter.ToUInt16(data, 20)
         CommandId = BitConverter.ToUInt16(data, 22)
         Dim dataLength As Integer = BitConverter.ToInt32(data, 26)
         TransactionNumber = BitConverter.ToInt32(data, 34)

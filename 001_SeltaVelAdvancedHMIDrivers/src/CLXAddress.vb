@@ -24,9 +24,6 @@ Public Class CLXAddress
     ''' <summary>The members after the base tag, "" when there are none</summary>
     Public ReadOnly Property SubElement As String
 
-    Public Sub New()
-    End Sub
-
     Public Sub New(ByVal tagName As String)
         Me.TagName = tagName
     End Sub

@@ -20,8 +20,12 @@ Public Class EIPEncapsulation
     Private Const RegisterSessionCommand As UInt16 = &H65
     Private Const SendRRDataCommand As UInt16 = &H6F
     Private Const SendUnitDataCommand As UInt16 = &H70
-    ''' <summary>Milliseconds to wait for a reply</summary>
-    Private Const ReplyTimeout As Integer = 3000
+    ''' <summary>
+    ''' Milliseconds from a send to its -20. CIP waits 1000 ms for a tag's type, 1500 ms for a
+    ''' Forward Close and 2000 ms for a Forward Open, which may first register a session, so the -20
+    ''' reaches CIP while it still waits.
+    ''' </summary>
+    Private Const ReplyTimeout As Integer = 750
 
     Private WithEvents TransportLayer As New EIPTransport
     Private SessionHandle As UInt32
@@ -101,14 +105,15 @@ Public Class EIPEncapsulation
                 packet.SessionHandle = SessionHandle
                 InFlight = packet
                 ReplyReceived.Reset()
-                TransportLayer.SendData(packet, True, ReplyTimeout)
-                If Not ReplyReceived.WaitOne(ReplyTimeout) Then
+                If Not SendAndWait(packet, ReplyReceived) Then
                     SendQue.DeQueue(packet.TransactionNumber)
                     OnComError(New PlcComEventArgs(-20, "No response from controller", CUShort(packet.TransactionNumber And &HFFFF), packet.OwnerObjectID))
                 End If
-            Catch ex As PLCDriverException
+            Catch ex As Exception
                 SendQue.DeQueue(packet.TransactionNumber)
-                OnComError(New PlcComEventArgs(If(ex.ErrorCode = 0, -20, ex.ErrorCode), ex.Message, CUShort(packet.TransactionNumber And &HFFFF), packet.OwnerObjectID))
+                Dim errorCode As Integer = -20
+                If TypeOf ex Is PLCDriverException AndAlso CType(ex, PLCDriverException).ErrorCode <> 0 Then errorCode = CType(ex, PLCDriverException).ErrorCode
+                OnComError(New PlcComEventArgs(errorCode, ex.Message, CUShort(packet.TransactionNumber And &HFFFF), packet.OwnerObjectID))
             End Try
         End While
     End Sub
@@ -118,11 +123,20 @@ Public Class EIPEncapsulation
         ' Protocol version 1, no options.
         register.CommandSpecificData.AddRange(New Byte() {1, 0, 0, 0})
         SessionRegistered.Reset()
-        TransportLayer.SendData(register, True, ReplyTimeout)
-        If Not SessionRegistered.WaitOne(ReplyTimeout) OrElse SessionHandle = 0 Then
+        If Not SendAndWait(register, SessionRegistered) OrElse SessionHandle = 0 Then
             Throw New PLCDriverException(-20, "No session registered with " & IPAddress)
         End If
     End Sub
+
+    ''' <summary>
+    ''' Sends a packet and waits until its reply sets replied, ReplyTimeout in all: SendData waits
+    ''' for the reply's first bytes, and the reply's handler gets what is left.
+    ''' </summary>
+    Private Function SendAndWait(ByVal packet As EIPPacket, ByVal replied As AutoResetEvent) As Boolean
+        Dim watch As Stopwatch = Stopwatch.StartNew
+        TransportLayer.SendData(packet, True, ReplyTimeout)
+        Return replied.WaitOne(CInt(Math.Max(0, ReplyTimeout - watch.ElapsedMilliseconds)))
+    End Function
 
     ''' <summary>
     ''' The next number from 1 to max that no packet in SendQue holds.
@@ -171,9 +185,12 @@ Public Class EIPEncapsulation
         End If
     End Sub
 
+    ''' <summary>
+    ''' Only the reply to the packet in flight wakes the send loop.
+    ''' </summary>
     Private Sub Finish(ByVal transactionNumber As Integer)
         SendQue.DeQueue(transactionNumber)
-        ReplyReceived.Set()
+        If InFlight IsNot Nothing AndAlso InFlight.TransactionNumber = transactionNumber Then ReplyReceived.Set()
     End Sub
 
     Private Sub TransportLayer_ComError(ByVal sender As Object, ByVal e As PlcComEventArgs) Handles TransportLayer.ComError

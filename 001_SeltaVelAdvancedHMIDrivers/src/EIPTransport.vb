@@ -271,7 +271,7 @@ Public Class EIPTransport
             Try
                 If listenForResponse Then
                     ' Create the state object.
-                    Dim state As New TcpStateObject(TCPSocket)
+                    Dim state As New TcpStateObject(TCPSocket, m_HeaderSize)
                     ' The owner and transaction number travel with the read so that DataReceived
                     ' can be matched to its request.
                     state.OwnerObjectID = packet.OwnerObjectID

@@ -3,15 +3,17 @@ Imports System.Net.Sockets
 Namespace Common
 
     ''' <summary>
-    ''' Receive buffer of one TCP read, with the socket it is read from.
+    ''' Receive buffer of one TCP read, with the socket it is read from. It holds the header and
+    ''' the largest payload a two-byte length gives.
     ''' </summary>
     Public Class TcpStateObject
         Inherits Df1StateObject
 
         Public Property WorkSocket As Socket
 
-        Public Sub New(ByVal workSocket As Socket)
+        Public Sub New(ByVal workSocket As Socket, ByVal headerSize As Integer)
             Me.WorkSocket = workSocket
+            data = New Byte(headerSize + UShort.MaxValue) {}
         End Sub
 
     End Class
