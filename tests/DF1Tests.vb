@@ -1,3 +1,5 @@
+Imports System.Collections.Concurrent
+
 Public Class DF1Tests
 
     <Fact>
@@ -7,6 +9,21 @@ Public Class DF1Tests
             Assert.Equal(-9, df1.DetectComSettings())
             Assert.Equal(0, df1.BaudRate)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub SendOnAPortThatWillNotOpenEndsInOneNoResponseError()
+        Dim errors As New BlockingCollection(Of PlcComErrorEventArgs)
+        Using df1 As New DF1DataLinkLayerR1 With {.ComPort = "/dev/no-such-port"}
+            AddHandler df1.ComError, Sub(sender, e) errors.Add(e)
+            Assert.Equal(1234, df1.SendData(New Byte() {&HF, 0, 0, 0, &HA2, 2}, 1234, 55))
+            Dim failure As PlcComErrorEventArgs = Nothing
+            Assert.True(errors.TryTake(failure, 10000))
+            Assert.Equal(-20, failure.ErrorId)
+            Assert.Equal(1234, failure.TransactionNumber)
+            Assert.Equal(55L, failure.OwnerObjectID)
+        End Using
+        Assert.Empty(errors)
     End Sub
 
 End Class

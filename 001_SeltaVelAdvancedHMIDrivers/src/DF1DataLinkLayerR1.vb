@@ -474,7 +474,7 @@ Public Class DF1DataLinkLayerR1
                         NotAcknowledged = False
                         Acknowledged = False
 
-                        TransportLayer.SendPCCCPacket(data)
+                        TransportLayer.SendPCCCPacket(data, m_TargetNode, m_SourceNode)
 
                         'Wait for response or do we always just fall through
                         Dim loops As Integer = 0

@@ -3,8 +3,8 @@ Imports System.Threading
 Imports SeltaVel.AdvancedHMI.Drivers.Common
 
 ''' <summary>
-''' DF1 full-duplex link layer over one serial port. A frame is DLE STX, the application data with
-''' every DLE doubled, DLE ETX, then a BCC or CRC-16 checksum. Good frames are answered DLE ACK and
+''' DF1 full-duplex link layer over one serial port. A frame is DLE STX, the destination and source
+''' nodes and the application data with every DLE doubled, DLE ETX, then a BCC or CRC-16 checksum. Good frames are answered DLE ACK and
 ''' raised as DataReceived; bad ones are answered DLE NAK.
 ''' </summary>
 Public Class DF1Transport
@@ -60,18 +60,29 @@ Public Class DF1Transport
 #Region "Send"
 
     ''' <summary>
-    ''' Sends data, the application message as the caller built it, as one DF1 frame.
+    ''' Sends data, the message CMD STS TNS FNC and its data, as one DF1 frame from sourceNode to
+    ''' targetNode. A port that will not open sends nothing, so the frame goes unanswered.
     ''' </summary>
-    Public Sub SendPCCCPacket(ByVal data As Byte())
-        OpenCom()
-        Dim frame As New List(Of Byte) From {DLE, STX}
-        For Each b As Byte In data
-            frame.Add(b)
-            If b = DLE Then frame.Add(DLE)
+    Public Sub SendPCCCPacket(ByVal data As Byte(), ByVal targetNode As Integer, ByVal sourceNode As Integer)
+        Try
+            OpenCom()
+        Catch ex As PLCDriverException
+            Return
+        End Try
+        Dim message As New List(Of Byte)
+        message.Add(CByte(targetNode))
+        message.Add(CByte(sourceNode))
+        message.AddRange(data)
+        Dim frame As New List(Of Byte)
+        frame.Add(DLE)
+        frame.Add(STX)
+        For i As Integer = 0 To message.Count - 1
+            frame.Add(message(i))
+            If message(i) = DLE Then frame.Add(DLE)
         Next
         frame.Add(DLE)
         frame.Add(ETX)
-        frame.AddRange(Checksum(data))
+        frame.AddRange(Checksum(message))
         Send(frame.ToArray)
     End Sub
 
