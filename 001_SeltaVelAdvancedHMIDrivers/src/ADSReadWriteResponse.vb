@@ -11,7 +11,9 @@ Public Class ADSReadWriteResponse
         Dim bytes As Byte() = data.ToArray
         If bytes.Length >= 4 Then Result = BitConverter.ToUInt32(bytes, 0)
         If bytes.Length >= 8 Then
-            EncapsulatedData.AddRange(bytes.Skip(8).Take(CInt(BitConverter.ToUInt32(bytes, 4))))
+            For i As Integer = 8 To Math.Min(8 + CInt(BitConverter.ToUInt32(bytes, 4)), bytes.Length) - 1
+                EncapsulatedData.Add(bytes(i))
+            Next
         End If
     End Sub
 

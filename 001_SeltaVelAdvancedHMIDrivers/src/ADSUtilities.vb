@@ -9,7 +9,11 @@ Public Class ADSUtilities
     Public Shared Function ParseAMSAddress(ByVal netID As String) As Byte()
         Dim parts As String() = netID.Split("."c)
         If parts.Length <> 6 Then Throw New FormatException("An AMS net ID has six parts: " & netID)
-        Return parts.Select(Function(p) Byte.Parse(p, Globalization.CultureInfo.InvariantCulture)).ToArray
+        Dim bytes(5) As Byte
+        For i As Integer = 0 To 5
+            bytes(i) = Byte.Parse(parts(i), Globalization.CultureInfo.InvariantCulture)
+        Next
+        Return bytes
     End Function
 
 End Class

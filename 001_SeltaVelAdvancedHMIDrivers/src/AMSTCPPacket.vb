@@ -40,7 +40,8 @@ Public Class AMSTCPPacket
     End Sub
 
     Public Function GetBytes() As Byte() Implements IStreamable.GetBytes
-        Dim bytes As New List(Of Byte) From {0, 0}
+        Dim bytes As New List(Of Byte)
+        bytes.AddRange(New Byte() {0, 0})
         bytes.AddRange(BitConverter.GetBytes(CUInt(32 + EncapsulatedData.Count)))
         bytes.AddRange(m_TargetNetID)
         bytes.AddRange(BitConverter.GetBytes(m_TargetPort))

@@ -41,7 +41,11 @@ Public Class CLXAddress
     ''' <summary>The first index of the base tag, 0 when it has none</summary>
     Public ReadOnly Property ArrayIndex1 As Integer
         Get
-            Return If(BasePart.Indexes.Count > 0, BasePart.Indexes(0), 0)
+            If BasePart.Indexes.Count > 0 Then
+                Return BasePart.Indexes(0)
+            Else
+                Return 0
+            End If
         End Get
     End Property
 
@@ -64,25 +68,42 @@ Public Class CLXAddress
         If text.StartsWith("Program:", StringComparison.OrdinalIgnoreCase) AndAlso text.Contains(".") Then
             scope = text.Substring(0, text.IndexOf("."c))
             text = text.Substring(scope.Length + 1)
-            Parts.Add(New Part With {.Name = scope})
+            Dim scopePart As New Part
+            scopePart.Name = scope
+            Parts.Add(scopePart)
         End If
-        Dim segments As List(Of String) = text.Split("."c).ToList
-        If segments.Count > 1 AndAlso segments.Last.Length > 0 AndAlso segments.Last.All(AddressOf Char.IsDigit) Then
-            m_BitNumber = CInt(segments.Last)
+        Dim segments As New List(Of String)(text.Split("."c))
+        Dim lastSegment As String = segments(segments.Count - 1)
+        Dim isBit As Boolean = segments.Count > 1 AndAlso lastSegment.Length > 0
+        For i As Integer = 0 To lastSegment.Length - 1
+            If Not Char.IsDigit(lastSegment(i)) Then isBit = False
+        Next
+        If isBit Then
+            m_BitNumber = CInt(lastSegment)
             segments.RemoveAt(segments.Count - 1)
         End If
         For Each segment As String In segments
-            Dim p As New Part With {.Name = segment}
+            Dim p As New Part
+            p.Name = segment
             Dim bracket As Integer = segment.IndexOf("["c)
             If bracket >= 0 Then
                 p.Name = segment.Substring(0, bracket)
-                p.Indexes.AddRange(segment.Substring(bracket + 1).TrimEnd("]"c).Split(","c).Select(Function(s) CInt(s.Trim)))
+                Dim indexes As String() = segment.Substring(bracket + 1).TrimEnd("]"c).Split(","c)
+                For i As Integer = 0 To indexes.Length - 1
+                    p.Indexes.Add(CInt(indexes(i).Trim))
+                Next
             End If
             Parts.Add(p)
         Next
-        BasePart = Parts(If(scope = "", 0, 1))
-        _BaseArrayTag = If(scope = "", "", scope & ".") & BasePart.Name
-        _SubElement = String.Join(".", segments.Skip(1))
+        If scope = "" Then
+            BasePart = Parts(0)
+            _BaseArrayTag = BasePart.Name
+        Else
+            BasePart = Parts(1)
+            _BaseArrayTag = scope & "." & BasePart.Name
+        End If
+        segments.RemoveAt(0)
+        _SubElement = String.Join(".", segments)
     End Sub
 
     ''' <summary>
@@ -115,7 +136,10 @@ Public Class CLXAddress
     End Function
 
     Public Function Clone() As CLXAddress
-        Return New CLXAddress(m_TagName) With {.NumberOfElements = NumberOfElements, .AbreviatedDataType = AbreviatedDataType}
+        Dim copy As New CLXAddress(m_TagName)
+        copy.NumberOfElements = NumberOfElements
+        copy.AbreviatedDataType = AbreviatedDataType
+        Return copy
     End Function
 
 End Class

@@ -13,7 +13,8 @@ Public Class UnconnectedSendServiceRequest
     Public Function GetBytes() As Byte()
         Dim message As Byte() = EmbeddedMessageRequest.GetBytes
         Dim route As Byte() = RoutePath.GetBytes
-        Dim bytes As New List(Of Byte) From {PriorityTimeTick, TimeOutTicks}
+        Dim bytes As New List(Of Byte)
+        bytes.AddRange(New Byte() {PriorityTimeTick, TimeOutTicks})
         bytes.AddRange(BitConverter.GetBytes(CUShort(message.Length)))
         bytes.AddRange(message)
         If message.Length Mod 2 = 1 Then bytes.Add(0)
@@ -47,7 +48,8 @@ Public Class ForwardOpenRequest
 
     Public Function GetBytes() As Byte()
         Dim path As Byte() = ConnectionPath.GetBytes
-        Dim bytes As New List(Of Byte) From {PriorityTimeTick, TimeOutTicks}
+        Dim bytes As New List(Of Byte)
+        bytes.AddRange(New Byte() {PriorityTimeTick, TimeOutTicks})
         bytes.AddRange(BitConverter.GetBytes(OtoTConnectionID))
         bytes.AddRange(BitConverter.GetBytes(TtoOConnectionID))
         bytes.AddRange(BitConverter.GetBytes(ConnectionSerialNumber))
@@ -81,7 +83,8 @@ Public Class ForwardCloseRequest
 
     Public Function GetBytes() As Byte()
         Dim path As Byte() = ConnectionPath.GetBytes
-        Dim bytes As New List(Of Byte) From {PriorityTimeTick, TimeOutTicks}
+        Dim bytes As New List(Of Byte)
+        bytes.AddRange(New Byte() {PriorityTimeTick, TimeOutTicks})
         bytes.AddRange(BitConverter.GetBytes(ConnectionSerialNumber))
         bytes.AddRange(BitConverter.GetBytes(OriginatorVendorID))
         bytes.AddRange(BitConverter.GetBytes(OriginatorSerialNumber))

@@ -103,7 +103,11 @@ Public Class DF1Transport
             Thread.Sleep(10)
             ticks += 1
         End While
-        Return If(AckOrNakReceived, 0, -3)
+        If AckOrNakReceived Then
+            Return 0
+        Else
+            Return -3
+        End If
     End Function
 
     ''' <summary>
@@ -112,9 +116,16 @@ Public Class DF1Transport
     ''' </summary>
     Private Function Checksum(ByVal data As IList(Of Byte)) As Byte()
         If ChecksumType = ChecksumOptions.Bcc Then
-            Return New Byte() {CByte((256 - (data.Sum(Function(b) CInt(b)) And &HFF)) And &HFF)}
+            Dim sum As Integer
+            For i As Integer = 0 To data.Count - 1
+                sum += data(i)
+            Next
+            Return New Byte() {CByte((256 - (sum And &HFF)) And &HFF)}
         End If
-        Dim crc As Integer = ModbusRTU.Checksum.CalculateCRC16(data.Concat({ETX}).ToArray, 0)
+        Dim dataAndETX(data.Count) As Byte
+        data.CopyTo(dataAndETX, 0)
+        dataAndETX(data.Count) = ETX
+        Dim crc As Integer = ModbusRTU.Checksum.CalculateCRC16(dataAndETX, 0)
         Return New Byte() {CByte(crc And &HFF), CByte(crc >> 8)}
     End Function
 
@@ -162,7 +173,11 @@ Public Class DF1Transport
                     If InFrame Then
                         InFrame = False
                         ReceivedChecksum.Clear()
-                        ChecksumBytesExpected = If(ChecksumType = ChecksumOptions.Crc, 2, 1)
+                        If ChecksumType = ChecksumOptions.Crc Then
+                            ChecksumBytesExpected = 2
+                        Else
+                            ChecksumBytesExpected = 1
+                        End If
                     End If
                 Case ACK
                     AckOrNakReceived = True
@@ -185,7 +200,12 @@ Public Class DF1Transport
     ''' first; a bad one is answered DLE NAK.
     ''' </summary>
     Private Sub FrameReceived()
-        If Not Checksum(Frame).SequenceEqual(ReceivedChecksum) Then
+        Dim expected As Byte() = Checksum(Frame)
+        Dim checksumGood As Boolean = expected.Length = ReceivedChecksum.Count
+        For i As Integer = 0 To expected.Length - 1
+            If checksumGood AndAlso expected(i) <> ReceivedChecksum(i) Then checksumGood = False
+        Next
+        If Not checksumGood Then
             LastResponse = NAK
             Send(New Byte() {DLE, NAK})
             Return
@@ -210,7 +230,9 @@ Public Class DF1Transport
         SyncLock OpenSync
             If SerialPort IsNot Nothing AndAlso SerialPort.IsOpen Then Return
             Try
-                SerialPort = New SerialPort(m_ComPort, If(m_BaudRate > 0, m_BaudRate, 19200), Parity, 8, StopBits.One)
+                Dim portBaudRate As Integer = 19200
+                If m_BaudRate > 0 Then portBaudRate = m_BaudRate
+                SerialPort = New SerialPort(m_ComPort, portBaudRate, Parity, 8, StopBits.One)
                 SerialPort.ReceivedBytesThreshold = 1
                 SerialPort.Open()
             Catch ex As Exception

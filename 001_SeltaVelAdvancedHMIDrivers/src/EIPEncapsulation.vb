@@ -55,9 +55,12 @@ Public Class EIPEncapsulation
     ''' The transaction number travels in the sender context.
     ''' </summary>
     Public Sub SendRRData(ByVal data As Byte(), ByVal transactionNumber As Integer, ByVal ownerObjectID As Long)
-        Dim packet As New EIPPacket With {.Command = SendRRDataCommand, .TransactionNumber = transactionNumber, .OwnerObjectID = ownerObjectID}
+        Dim packet As New EIPPacket
+        packet.Command = SendRRDataCommand
+        packet.TransactionNumber = transactionNumber
+        packet.OwnerObjectID = ownerObjectID
         packet.SenderContext = BitConverter.GetBytes(CLng(transactionNumber))
-        QueuePacket(packet, New CommonPacketItem With {.TypeID = 0}, &HB2, data)
+        QueuePacket(packet, New CommonPacketItem, &HB2, data)
     End Sub
 
     ''' <summary>
@@ -65,10 +68,17 @@ Public Class EIPEncapsulation
     ''' and an &amp;HB1 data item led by sequenceNumber as the sequence count.
     ''' </summary>
     Public Sub SendUnitData(ByVal data As Byte(), ByVal connectionID As UInt32, ByVal sequenceNumber As Integer, ByVal ownerObjectID As Long)
-        Dim packet As New EIPPacket With {.Command = SendUnitDataCommand, .TransactionNumber = sequenceNumber, .OwnerObjectID = ownerObjectID}
-        Dim address As New CommonPacketItem With {.TypeID = &HA1}
+        Dim packet As New EIPPacket
+        packet.Command = SendUnitDataCommand
+        packet.TransactionNumber = sequenceNumber
+        packet.OwnerObjectID = ownerObjectID
+        Dim address As New CommonPacketItem
+        address.TypeID = &HA1
         address.Data.AddRange(BitConverter.GetBytes(connectionID))
-        QueuePacket(packet, address, &HB1, BitConverter.GetBytes(CUShort(sequenceNumber And &HFFFF)).Concat(data).ToArray)
+        Dim unitData(data.Length + 1) As Byte
+        BitConverter.GetBytes(CUShort(sequenceNumber And &HFFFF)).CopyTo(unitData, 0)
+        data.CopyTo(unitData, 2)
+        QueuePacket(packet, address, &HB1, unitData)
     End Sub
 
     ''' <summary>
@@ -78,7 +88,8 @@ Public Class EIPEncapsulation
     Private Sub QueuePacket(ByVal packet As EIPPacket, ByVal address As CommonPacketItem, ByVal dataType As UInt16, ByVal data As Byte())
         Dim cpf As New CommonPacket
         cpf.Items.Add(address)
-        Dim item As New CommonPacketItem With {.TypeID = dataType}
+        Dim item As New CommonPacketItem
+        item.TypeID = dataType
         item.Data.AddRange(data)
         cpf.Items.Add(item)
         packet.CommandSpecificData.AddRange(New Byte(5) {})
@@ -87,7 +98,9 @@ Public Class EIPEncapsulation
         SyncLock SendLock
             If SendQueueThread Is Nothing OrElse Not SendQueueThread.IsAlive Then
                 StopThread = False
-                SendQueueThread = New Thread(AddressOf SendQueProcessor) With {.Name = "EIPSendQueProcessor", .IsBackground = True}
+                SendQueueThread = New Thread(AddressOf SendQueProcessor)
+                SendQueueThread.Name = "EIPSendQueProcessor"
+                SendQueueThread.IsBackground = True
                 SendQueueThread.Start()
             End If
         End SyncLock
@@ -119,7 +132,8 @@ Public Class EIPEncapsulation
     End Sub
 
     Private Sub RegisterSession()
-        Dim register As New EIPPacket With {.Command = RegisterSessionCommand}
+        Dim register As New EIPPacket
+        register.Command = RegisterSessionCommand
         ' Protocol version 1, no options.
         register.CommandSpecificData.AddRange(New Byte() {1, 0, 0, 0})
         SessionRegistered.Reset()
@@ -144,7 +158,11 @@ Public Class EIPEncapsulation
     Public Function GetNextTransactionNumber(ByVal max As Integer) As Integer
         SyncLock NumberLock
             Do
-                LastTransactionNumber = If(LastTransactionNumber >= max, 1, LastTransactionNumber + 1)
+                If LastTransactionNumber >= max Then
+                    LastTransactionNumber = 1
+                Else
+                    LastTransactionNumber += 1
+                End If
             Loop While SendQue.ContainsKey(LastTransactionNumber)
             Return LastTransactionNumber
         End SyncLock
@@ -155,7 +173,9 @@ Public Class EIPEncapsulation
 #Region "Receive"
 
     Private Sub TransportLayer_DataReceived(ByVal sender As Object, ByVal e As TCPComEventArgs) Handles TransportLayer.DataReceived
-        Dim reply As New EIPPacket(e.StateObject.data.Take(e.StateObject.CurrentIndex).ToArray)
+        Dim received(e.StateObject.CurrentIndex - 1) As Byte
+        Array.Copy(e.StateObject.data, received, received.Length)
+        Dim reply As New EIPPacket(received)
         If reply.Command = RegisterSessionCommand Then
             If reply.Status = 0 Then SessionHandle = reply.SessionHandle
             SessionRegistered.Set()
@@ -167,21 +187,26 @@ Public Class EIPEncapsulation
             OnComError(New PlcComEventArgs(CInt(reply.Status), "EtherNet/IP encapsulation status " & reply.Status, CUShort(request.TransactionNumber And &HFFFF), request.OwnerObjectID))
             Return
         End If
-        Dim cpf As New CommonPacket(reply.CommandSpecificData.Skip(6).ToArray)
+        Dim items(reply.CommandSpecificData.Count - 7) As Byte
+        reply.CommandSpecificData.CopyTo(6, items, 0, items.Length)
+        Dim cpf As New CommonPacket(items)
         Dim pending As EIPPacket = Nothing
+        Dim owner As Long = 0
         If reply.Command = SendRRDataCommand Then
             ' The request is found again through the sender context.
             Dim transactionNumber As Integer = CInt(BitConverter.ToInt64(reply.SenderContext, 0))
-            SendQue.TryGetValue(transactionNumber, pending)
+            If SendQue.TryGetValue(transactionNumber, pending) Then owner = pending.OwnerObjectID
             Finish(transactionNumber)
-            RaiseEvent UnconnectedDataReceived(Me, New PlcComEventArgs(cpf.FindType(&HB2).Data.ToArray, "", CUShort(transactionNumber), If(pending Is Nothing, 0, pending.OwnerObjectID)))
+            RaiseEvent UnconnectedDataReceived(Me, New PlcComEventArgs(cpf.FindType(&HB2).Data.ToArray, "", CUShort(transactionNumber), owner))
         ElseIf reply.Command = SendUnitDataCommand Then
             ' The connected data starts with the request's sequence count.
             Dim data As Byte() = cpf.FindType(&HB1).Data.ToArray
             Dim sequenceNumber As UInt16 = BitConverter.ToUInt16(data, 0)
-            SendQue.TryGetValue(sequenceNumber, pending)
+            If SendQue.TryGetValue(sequenceNumber, pending) Then owner = pending.OwnerObjectID
             Finish(sequenceNumber)
-            RaiseEvent ConnectedDataReceived(Me, New PlcComEventArgs(data.Skip(2).ToArray, "", sequenceNumber, If(pending Is Nothing, 0, pending.OwnerObjectID)))
+            Dim message(data.Length - 3) As Byte
+            Array.Copy(data, 2, message, 0, message.Length)
+            RaiseEvent ConnectedDataReceived(Me, New PlcComEventArgs(message, "", sequenceNumber, owner))
         End If
     End Sub
 

@@ -28,9 +28,11 @@ Public Class EIPPacket
         Command = BitConverter.ToUInt16(data, 0)
         SessionHandle = BitConverter.ToUInt32(data, 4)
         Status = BitConverter.ToUInt32(data, 8)
-        SenderContext = data.Skip(12).Take(8).ToArray
+        Array.Copy(data, 12, SenderContext, 0, 8)
         Options = BitConverter.ToUInt32(data, 20)
-        CommandSpecificData.AddRange(data.Skip(24).Take(BitConverter.ToUInt16(data, 2)))
+        For i As Integer = 24 To Math.Min(24 + BitConverter.ToUInt16(data, 2), data.Length) - 1
+            CommandSpecificData.Add(data(i))
+        Next
     End Sub
 
     Public Function GetBytes() As Byte() Implements IStreamable.GetBytes

@@ -9,7 +9,8 @@ Public Class MessageRouterRequest
 
     Public Function GetBytes() As Byte()
         Dim path As Byte() = RequestPath.GetBytes
-        Dim bytes As New List(Of Byte) From {ServiceCode, CByte(path.Length \ 2)}
+        Dim bytes As New List(Of Byte)
+        bytes.AddRange(New Byte() {ServiceCode, CByte(path.Length \ 2)})
         bytes.AddRange(path)
         bytes.AddRange(data)
         Return bytes.ToArray
@@ -43,7 +44,9 @@ Public Class MessageRouterResponse
             AdditionalStatus.Add(BitConverter.ToUInt16(reply, index))
             index += 2
         Next
-        data.AddRange(reply.Skip(index))
+        For i As Integer = index To reply.Length - 1
+            data.Add(reply(i))
+        Next
     End Sub
 
 End Class

@@ -2,8 +2,10 @@
 ' Usage: ADSExample.exe [device address] [symbol name]
 Module Program
     Sub Main(ByVal args As String())
-        Dim address As String = If(args.Length > 0, args(0), "127.0.0.1")
-        Dim symbolName As String = If(args.Length > 1, args(1), "MAIN.Counter")
+        Dim address As String = "127.0.0.1"
+        If args.Length > 0 Then address = args(0)
+        Dim symbolName As String = "MAIN.Counter"
+        If args.Length > 1 Then symbolName = args(1)
         Using driver As New ADSforTwinCAT()
             driver.TargetIPAddress = address
             Dim reply As PlcComEventArgs = Nothing

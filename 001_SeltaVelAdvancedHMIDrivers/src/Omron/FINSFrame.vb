@@ -28,7 +28,11 @@ Namespace Omron
         ''' </summary>
         Public Sub New(ByVal data() As Byte, ByVal index As Integer, ByVal length As Integer)
             ICF = data(index)
-            GatewayCount = If(data(index + 2) >= 7, GatewayCountOption.Eight, GatewayCountOption.Three)
+            If data(index + 2) >= 7 Then
+                GatewayCount = GatewayCountOption.Eight
+            Else
+                GatewayCount = GatewayCountOption.Three
+            End If
             DNA = data(index + 3)
             DA1 = data(index + 4)
             DA2 = data(index + 5)
@@ -43,8 +47,10 @@ Namespace Omron
         End Sub
 
         Public Function GetBytes() As Byte()
-            Dim bytes As New List(Of Byte) From {ICF, 0, If(GatewayCount = GatewayCountOption.Eight, CByte(7), CByte(2)),
-                DNA, DA1, DA2, SNA, SA1, SA2, SID, CByte(CommandCode >> 8), CByte(CommandCode And &HFF)}
+            Dim gct As Byte = 2
+            If GatewayCount = GatewayCountOption.Eight Then gct = 7
+            Dim bytes As New List(Of Byte)
+            bytes.AddRange(New Byte() {ICF, 0, gct, DNA, DA1, DA2, SNA, SA1, SA2, SID, CByte(CommandCode >> 8), CByte(CommandCode And &HFF)})
             bytes.AddRange(Data)
             Return bytes.ToArray
         End Function
