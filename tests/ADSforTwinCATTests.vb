@@ -51,6 +51,11 @@ Public Class ADSforTwinCATTests
         Assert.Equal(20, info.Size)
         Assert.Equal("ARRAY [0..9] OF INT", info.Type)
         Assert.Equal(10, info.ArrayElements)
+
+        ' A record that ends with its header keeps the empty texts.
+        Dim headerOnly As New TcAdsSymbolInfo(New Byte(29) {})
+        Assert.Equal("", headerOnly.Name)
+        Assert.False(headerOnly.IsArray)
     End Sub
 
     <Fact>

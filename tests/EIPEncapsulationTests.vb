@@ -4,7 +4,8 @@ Imports System.Net.Sockets
 
 ''' <summary>
 ''' EIPEncapsulation against a loopback peer that registers a session and echoes each request's
-''' data item back in the matching reply item. A request for service &amp;H55 gets no answer.
+''' data item back in the matching reply item. A request for service &amp;H55 gets no answer; one
+''' for &amp;H56 gets the first 10 bytes of its reply before the peer closes the connection.
 ''' </summary>
 Public Class EIPEncapsulationTests
 
@@ -24,6 +25,10 @@ Public Class EIPEncapsulationTests
                         ' A reply carries the reply bit in the echoed service code.
                         If request.Command <> &H65 Then request.CommandSpecificData(If(request.Command = &H6F, 16, 22)) += CByte(&H80)
                         Dim reply As Byte() = request.GetBytes
+                        If request.Command = &H6F AndAlso request.CommandSpecificData(16) = &HD6 Then
+                            stream.Write(reply, 0, 10)
+                            Exit Do
+                        End If
                         stream.Write(reply, 0, reply.Length)
                     Loop
                 End Using
@@ -42,10 +47,12 @@ Public Class EIPEncapsulationTests
         peer.Start()
         Dim replies As New BlockingCollection(Of PlcComEventArgs)
         Dim errors As New BlockingCollection(Of PlcComEventArgs)
+        Dim closed As New BlockingCollection(Of EventArgs)
         Using encapsulation As New EIPEncapsulation With {.IPAddress = "127.0.0.1"}
             AddHandler encapsulation.UnconnectedDataReceived, Sub(s, e) replies.Add(e)
             AddHandler encapsulation.ConnectedDataReceived, Sub(s, e) replies.Add(e)
             AddHandler encapsulation.ComError, Sub(s, e) errors.Add(e)
+            AddHandler encapsulation.ConnectionClosed, Sub(s, e) closed.Add(e)
             encapsulation.SendRRData(New Byte() {&H54, 0}, 9, 77)
             Dim reply As PlcComEventArgs = Nothing
             Assert.True(replies.TryTake(reply, 5000))
@@ -62,6 +69,16 @@ Public Class EIPEncapsulationTests
             Assert.Equal(-20, failure.ErrorId)
             Assert.Equal(10, failure.TransactionNumber)
             Assert.Equal(79L, failure.OwnerObjectID)
+            Assert.True(closed.TryTake(Nothing, 1000))
+
+            ' A reply cut short by the peer's close ends the connection at once, then its -20.
+            watch.Restart()
+            encapsulation.SendRRData(New Byte() {&H56, 0}, 11, 80)
+            Assert.True(closed.TryTake(Nothing, 5000))
+            Assert.InRange(watch.ElapsedMilliseconds, 0, 500)
+            Assert.True(errors.TryTake(failure, 5000))
+            Assert.Equal(-20, failure.ErrorId)
+            Assert.Equal(11, failure.TransactionNumber)
 
             encapsulation.SendUnitData(New Byte() {&H4C, 0}, &HABCDUI, 300, 78)
             Assert.True(replies.TryTake(reply, 5000))
@@ -72,8 +89,8 @@ Public Class EIPEncapsulationTests
             Assert.Empty(errors)
         End Using
         listener.Stop()
-        ' The connection closed after the unanswered request, so a second session was registered.
-        Assert.Equal(New UInteger() {0, 0, &H1234, &H1234, &H1234}, sessions.OrderBy(Function(s) s))
+        ' Each closed connection needs a new session.
+        Assert.Equal(New UInteger() {0, 0, 0, &H1234, &H1234, &H1234, &H1234}, sessions.OrderBy(Function(s) s))
     End Sub
 
 End Class

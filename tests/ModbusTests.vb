@@ -37,6 +37,12 @@ Public Class ModbusTests
         Dim frame As New ModbusRTUFrame(1, reply.Concat({CByte(crc And &HFF), CByte(crc >> 8)}).ToArray)
         Assert.Equal(3, frame.PDU.FunctionCode)
         Assert.Equal(New Byte() {0, &H2A, 1, 0}, frame.GetEncapsulatedData.Take(4))
+
+        ' A receive buffer holds more than the reply: only the given length is parsed.
+        Dim buffer(15) As Byte
+        reply.CopyTo(buffer, 0)
+        Dim received As New ModbusRTUFrame(buffer, 7)
+        Assert.Equal(New Byte() {0, &H2A, 1, 0}, received.GetEncapsulatedData)
     End Sub
 
 End Class

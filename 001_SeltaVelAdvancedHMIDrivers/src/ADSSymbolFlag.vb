@@ -16,6 +16,6 @@ Friend Enum ADSSymbolFlag As Short
 
     ReadOnlyVar = 32
 
-    ContextMask = 256
+    ContextMask = &HF00
 
 End Enum

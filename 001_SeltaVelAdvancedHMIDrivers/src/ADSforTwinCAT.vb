@@ -288,7 +288,8 @@ Public Class ADSforTwinCAT
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function GetInvokeID() As Integer
-        SyncLock Me
+        ' LastInvokeID is shared by every instance, so the lock is too.
+        SyncLock GetType(ADSforTwinCAT)
             Dim inUse As Boolean
             If LastInvokeID < UInt16.MaxValue Then
                 LastInvokeID += 1
@@ -496,6 +497,7 @@ Public Class ADSforTwinCAT
             Catch ex As Exception
                 If SendQue.Count > 0 Then
                     SendQue.TryDequeue(Packet)
+                    OnComError(New PlcComEventArgs(-23, ex.Message, CType(Packet.TransactionNumber, UInt16), Packet.OwnerObjectID))
                 End If
             End Try
         End While

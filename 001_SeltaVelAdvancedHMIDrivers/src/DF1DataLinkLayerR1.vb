@@ -242,8 +242,8 @@ Public Class DF1DataLinkLayerR1
     ''' <remarks>This code needs brush up but it works good and has been tested with real plc hardware.</remarks>
     Public Function DetectComSettings() As Integer
         ' Tries every baud rate and parity pair in the order listed. After an ENQ handshake
-        ' succeeds, it tries a read with each checksum type. It returns 0 as soon as one read
-        ' is answered.
+        ' succeeds, it tries a read with each checksum type. It stops as soon as one read is
+        ' answered and returns 0 after the waits below are restored.
         Dim BaudRates As Integer() = {38400, 19200, 9600, 2400, 1200}
         Dim BaudIndex As Integer = 0
         Dim Parities As System.IO.Ports.Parity() = {IO.Ports.Parity.None, IO.Ports.Parity.Even}
@@ -294,7 +294,8 @@ Public Class DF1DataLinkLayerR1
                             loops += 1
                         End While
                         If Responded(TNS) Then
-                            Return 0
+                            returncode = 0
+                            Exit While
                         End If
                         returncode = 99
                         MaxTicks += 1
@@ -358,7 +359,7 @@ Public Class DF1DataLinkLayerR1
                     If Found Then
                         NextTransactionNumber += 1
                         If NextTransactionNumber > max Then
-                            NextTransactionNumber = 0
+                            NextTransactionNumber = 1
                         End If
                         Found = False
                     Else
@@ -447,11 +448,14 @@ Public Class DF1DataLinkLayerR1
         ' The packet stays at the head of the queue (Peek) until it succeeds or runs out of
         ' retries, so a retry resends the same bytes.
         ThreadStarted = True
+        Dim currentPacket As SendQuePacket = Nothing
         While Not StopThread
             Try
                 'Wait for an item to arrive in the send queue
                 If SendQue.Count > 0 Then
-                    Dim currentPacket As SendQuePacket = SendQue.Peek()
+                    SyncLock SendLock
+                        currentPacket = SendQue.Peek()
+                    End SyncLock
                     Dim data As Byte() = currentPacket.Data
 
                     If Not data Is Nothing Then
@@ -523,7 +527,9 @@ Public Class DF1DataLinkLayerR1
                     Else
                         'Just Pop this packet off and return it
                         Try
-                            SendQue.Dequeue()
+                            SyncLock SendLock
+                                SendQue.Dequeue()
+                            End SyncLock
                         Catch ex As Exception
                             'someone else got to the que first
                         End Try
@@ -538,9 +544,11 @@ Public Class DF1DataLinkLayerR1
                     s.WriteLine(Date.Now & " - SendQueProcessor-" & ex.Message & ". SendQueCount=" & SendQue.Count)
                     s.Close()
                 End Using
-                ' The head packet is dropped after an exception, so the same packet cannot
-                ' fail again on every pass.
-                SendQue.Dequeue()
+                ' The packet in flight is dropped after an exception if it still heads the queue,
+                ' so the same packet cannot fail again on every pass.
+                SyncLock SendLock
+                    If SendQue.Count > 0 AndAlso SendQue.Peek() Is currentPacket Then SendQue.Dequeue()
+                End SyncLock
             End Try
         End While
         ' StopThread is cleared on exit, so a later SendData can start a new send thread after

@@ -39,10 +39,9 @@ Public Class EIPTransport
             Return m_IPAddress.ToString
         End Get
         Set(ByVal value As String)
-            ' Both the stored and the new value go through IPAddress.Parse, so each must be a
-            ' literal IP address. A change drops an open connection, and the next SendData
-            ' reconnects.
-            If Not System.Net.IPAddress.Parse(m_IPAddress).Equals(System.Net.IPAddress.Parse(value)) Then
+            ' The text is kept as given, an IP address or a host name that connect resolves. A
+            ' change drops an open connection, and the next SendData reconnects.
+            If m_IPAddress <> value Then
                 If TCPSocket IsNot Nothing AndAlso TCPSocket.Connected Then
                     CloseConnection()
                 End If
@@ -204,13 +203,20 @@ Public Class EIPTransport
         If Not state.WorkSocket.Connected Then Exit Sub
 
 
+        Dim received As Integer
         Try
-            state.CurrentIndex += state.WorkSocket.EndReceive(ar) ' Get the rest of the data.
+            received = state.WorkSocket.EndReceive(ar) ' Get the rest of the data.
+            state.CurrentIndex += received
 
         Catch ex As Exception
             OnComError(New PlcComEventArgs(-1, "Socket Error : " & ex.Message))
             Exit Sub
         End Try
+        ' Zero bytes means the peer closed the connection, so no further read is issued.
+        If received = 0 Then
+            CloseConnection()
+            Exit Sub
+        End If
 
         Dim bytesize As Integer
         Try

@@ -139,11 +139,11 @@ Public Class PPIDataLinkLayer
 
         ' Extended frame: 68 LE LE 68, LE bytes, checksum, &H16; start and length bytes must each
         ' appear twice.
-        If DataStartExtended >= 0 And ReceivedDataPacketBuilder.Count > 4 Then
+        If DataStartExtended >= 0 And ReceivedDataPacketBuilder.Count > DataStartExtended + 4 Then
             If Me.ReceivedDataPacketBuilder(DataStartExtended) = Me.ReceivedDataPacketBuilder(DataStartExtended + 3) And Me.ReceivedDataPacketBuilder(DataStartExtended + 1) = Me.ReceivedDataPacketBuilder(DataStartExtended + 2) Then  '' Extended
-                ' Complete at LE+6 bytes with 22 (&H16) after the checksum; LE = 5 needs 11 bytes:
-                ' 68 05 05 68, five bytes, checksum, 16.
-                If ReceivedDataPacketBuilder.Count >= Me.ReceivedDataPacketBuilder(DataStartExtended + 1) + 6 AndAlso Me.ReceivedDataPacketBuilder(DataStartExtended + Me.ReceivedDataPacketBuilder(DataStartExtended + 1) + 5) = 22 Then
+                ' Complete at LE+6 bytes from the start byte with 22 (&H16) after the checksum; LE = 5
+                ' needs 11 bytes: 68 05 05 68, five bytes, checksum, 16.
+                If ReceivedDataPacketBuilder.Count >= DataStartExtended + Me.ReceivedDataPacketBuilder(DataStartExtended + 1) + 6 AndAlso Me.ReceivedDataPacketBuilder(DataStartExtended + Me.ReceivedDataPacketBuilder(DataStartExtended + 1) + 5) = 22 Then
 
                     Me.PacketEnded = True
                     ' myInt indexes the checksum; the LE bytes before it are the payload
@@ -161,10 +161,13 @@ Public Class PPIDataLinkLayer
         End If
 
         ' A short reply is six bytes, 10 DA SA FC checksum 16; function code 2 or 3 at index 3
-        ' counts as a negative reply.
+        ' counts as a negative reply. Any other short reply is dropped too, unless an extended
+        ' frame is still being built, so its bytes cannot hide a later ack.
         If NotAcknowledged_App >= 0 And ReceivedDataPacketBuilder.Count = 6 Then
             If Me.ReceivedDataPacketBuilder(3) = &H2 Or Me.ReceivedDataPacketBuilder(3) = &H3 Then  '' Error Response
                 Me.NotAcknowledged = True
+                Me.ReceivedDataPacketBuilder.Clear()
+            ElseIf DataStartExtended < 0 Then
                 Me.ReceivedDataPacketBuilder.Clear()
             End If
         End If
@@ -306,13 +309,18 @@ Public Class PPIDataLinkLayer
                         Dim aData() As Byte = New Byte(7) {1, 0, 6, 0, DeviceAddress, 255, 0, &H41}
                         Dim Data() As Byte = aData
                         If Result = -6 Then Return Result
+                        SerialPort.Write(Data, 0, Data.Length)
 
                         AckWaitTicks = 0
                         Do While Not Acknowledged And Not NotAcknowledged And AckWaitTicks < Me.MaxTicks
                             Threading.Thread.Sleep(20)
                             Me.AckWaitTicks += 1
                         Loop
-                        If Me.AckWaitTicks >= Me.MaxTicks Then Return -3
+                        If Me.AckWaitTicks >= Me.MaxTicks Then
+                            ' The normal wait is restored, as at the end.
+                            MaxTicks = 100
+                            Return -3
+                        End If
 
                         DeviceAddress += CByte(1)
 

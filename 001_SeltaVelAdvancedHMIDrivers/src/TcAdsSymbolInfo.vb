@@ -11,11 +11,11 @@ Public Class TcAdsSymbolInfo
     ''' <summary>
     ''' Name of symbol used by automation interface in PLC
     ''' </summary>
-    Private m_Name As String
+    Private m_Name As String = ""
     ''' <summary>
     ''' Data Type of the symbol
     ''' </summary>
-    Private m_Type As String
+    Private m_Type As String = ""
     ''' <summary>
     ''' Comment information included with the symbol
     ''' </summary>
@@ -23,7 +23,7 @@ Public Class TcAdsSymbolInfo
     ''' This can typically include units, information related to the physical I/O, or other useful
     ''' information entered by a developer.
     ''' </remarks>
-    Private m_Comment As String
+    Private m_Comment As String = ""
     ''' <summary>
     ''' Memory Index Group used to access the address memory in the PLC for this symbol
     ''' </summary>
@@ -185,8 +185,8 @@ Public Class TcAdsSymbolInfo
     ''' <summary>
     ''' Layout: a 30-byte header, then the name, type and comment, each followed by a zero byte. For
     ''' name "A", type "INT" and an empty comment, the record is 30 + 1 + 0 + 3 + 3 = 37 bytes.
-    ''' Name, Type and Comment must all be set, and each must be shorter than 65536 characters to
-    ''' fit its UShort length field.
+    ''' Name, Type and Comment start empty, and each must be shorter than 65536 characters to fit
+    ''' its UShort length field.
     ''' </summary>
     Public Function GetBytes() As Byte()
         'Create after we know name, type and comment sizes
@@ -254,7 +254,7 @@ Public Class TcAdsSymbolInfo
             If byteStream.Length > 30 + m_Name.Length + lenType Then
                 m_Type = System.Text.Encoding.UTF8.GetString(byteStream, 30 + m_Name.Length + 1, lenType)
             ElseIf byteStream.Length > 30 + m_Name.Length Then
-                m_Type = System.Text.Encoding.UTF8.GetString(byteStream, 30, byteStream.Length - m_Name.Length - 30)
+                m_Type = System.Text.Encoding.UTF8.GetString(byteStream, 30 + m_Name.Length + 1, byteStream.Length - m_Name.Length - 31)
             End If
             ' This is a case-sensitive match on the type text, so only uppercase ARRAY sets
             ' IsArray.
@@ -277,8 +277,8 @@ Public Class TcAdsSymbolInfo
             ' The comment starts after the name, the type and their two terminators.
             If byteStream.Length > 30 + m_Name.Length + lenType + lenComment + 1 Then
                 m_Comment = System.Text.Encoding.UTF8.GetString(byteStream, 30 + m_Name.Length + m_Type.Length + 2, lenComment)
-            ElseIf byteStream.Length > 30 + m_Name.Length Then
-                m_Comment = System.Text.Encoding.UTF8.GetString(byteStream, 30, byteStream.Length - m_Name.Length - m_Type.Length - 30)
+            ElseIf byteStream.Length > 31 + m_Name.Length + m_Type.Length Then
+                m_Comment = System.Text.Encoding.UTF8.GetString(byteStream, 30 + m_Name.Length + m_Type.Length + 2, byteStream.Length - m_Name.Length - m_Type.Length - 32)
             End If
         End If
     End Sub

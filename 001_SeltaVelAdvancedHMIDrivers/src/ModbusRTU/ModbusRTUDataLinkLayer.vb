@@ -73,9 +73,9 @@ Public Class ModbusRTUDataLinkLayer
         End Set
     End Property
 
-    Private m_DataBits As Integer = 7
+    Private m_DataBits As Integer = 8
     ''' <summary>
-    ''' Number of Data Bits.  The default is 7  7 or 8 are the possible
+    ''' Number of Data Bits.  The default is 8, which RTU frames need; 7 or 8 are the possible
     ''' </summary>
     Public Property DataBits As Integer
         Get
@@ -258,9 +258,9 @@ Public Class ModbusRTUDataLinkLayer
                                 ChecksumFailed = True
                             End If
                         End If
-                    Else
-                        ' Exception replies are reported once the first 4 bytes are in, without
-                        ' waiting for the CRC bytes.
+                    ElseIf ReceivedDataPacket.Count = 4 Then
+                        ' Exception replies are reported once, when the first 4 bytes are in,
+                        ' without waiting for the CRC bytes.
                         OnComError(New PlcComEventArgs(ReceivedDataPacket(2), ModbusUtilities.DecodeMessage(ReceivedDataPacket(2)) & " - " & ReceivedDataPacket(2), CType(CurrentTransactionID, UInt16), CurrentOwnerObjectID))
                         ResponseReceived = True
                     End If
@@ -492,11 +492,16 @@ Public Class ModbusRTUDataLinkLayer
                     ComError = New PlcComEventArgs(-1, ex.Message)
                 End If
                 OnComError(ComError)
+                ' Both flags are cleared, so the next SendData starts a new thread.
+                ThreadStarted = False
+                StopThread = False
                 Exit Sub
             End Try
 
             If ReturnCode <> 0 Then
                 CloseCom()
+                ThreadStarted = False
+                StopThread = False
                 Exit Sub
             End If
         End If
@@ -517,8 +522,11 @@ Public Class ModbusRTUDataLinkLayer
                             System.Threading.Thread.Sleep(Math.Ceiling((InterPacketDelay - ElapsedTime) / TimeSpan.TicksPerMillisecond))
                         End If
                         ' Cleared before writing so the reply is assembled from an empty buffer
-                        ' and the flags reflect only this request.
-                        ReceivedDataPacket.Clear()
+                        ' and the flags reflect only this request. The receive thread appends
+                        ' under the same lock.
+                        SyncLock LockObject
+                            ReceivedDataPacket.Clear()
+                        End SyncLock
                         ChecksumFailed = False
                         ResponseReceived = False
                         SerialPort.Write(SendData.Data, 0, SendData.Data.Length)

@@ -61,12 +61,12 @@ Public Class ModbusRTUFrame
     End Sub
 
     ''' <summary>
-    ''' Byte 0 is taken as the station address and the PDU is parsed from offset 1 over
-    ''' packet.Length bytes.
+    ''' Byte 0 is taken as the station address and the PDU is parsed from offset 1 over the
+    ''' first length bytes.
     ''' </summary>
     Public Sub New(ByVal packet() As Byte, ByVal length As Integer)
         m_StationAddress = packet(0)
-        m_PDU = New ModbusPDUFrame(packet, packet.Length, 1)
+        m_PDU = New ModbusPDUFrame(packet, length, 1)
     End Sub
     ''' <summary>
     ''' Layout is address, PDU bytes, then a CRC16 over both, low byte first. Example: CRC

@@ -55,8 +55,8 @@ Namespace Omron
 
             If data.Length > 4 And length > 4 Then
                 If data(0) = &H46 And data(1) = &H49 And data(2) = &H4E And data(3) = &H53 Then
-                    m_CommandCode = (data(8) << 0) + (data(9) << 0) + (data(10) << 0) + data(11)
-                    m_ErrorCode = (data(12) << 0) + (data(13) << 0) + (data(14) << 0) + data(15)
+                    m_CommandCode = (CUInt(data(8)) << 24) + (CUInt(data(9)) << 16) + (CUInt(data(10)) << 8) + data(11)
+                    m_ErrorCode = (CUInt(data(12)) << 24) + (CUInt(data(13)) << 16) + (CUInt(data(14)) << 8) + data(15)
                     m_FINSFrame = New FINSFrame(data, 16, length - 16)
                 End If
             End If

@@ -389,12 +389,12 @@ Namespace Omron
                             Me.SerialPort.PortName & ". " & ex.Message)
                     End Try
                 Else
-                    ' With a baud rate of zero no port is created or opened. The function's own
-                    ' return value is still 0 here.
+                    ' With a baud rate of zero no port is created or opened, so the send is
+                    ' refused.
                     If OpenCom <> 0 Then
                         If Me.SerialPort.IsOpen Then Me.SerialPort.Close()
                     End If
-                    Return OpenCom
+                    Throw New PLCDriverException("Baud Rate Cannot be 0")
                 End If
                 ' Drops stale input so the first reply is not mixed with old bytes.
                 Me.SerialPort.DiscardInBuffer()
@@ -413,7 +413,10 @@ Namespace Omron
             ' Frames with a null or empty byte stream are silently ignored. The return value is
             ' always 0.
             If Not e.GetByteStream Is Nothing AndAlso e.GetByteStream.Length > 0 Then
-                SendQue.Enqueue(e)
+                ' The queue is shared with the send thread, so it is only touched under SendQue.
+                SyncLock SendQue
+                    SendQue.Enqueue(e)
+                End SyncLock
 
                 ' Start the thread after the first message is queued.  
                 If Not ThreadStarted And Not StopThread Then
@@ -463,7 +466,8 @@ Namespace Omron
             Return Me.SendData(Frame)
         End Function
         Private Sub SendQueProcessor()
-            ' Set first so SendData stops spawning threads even if opening the port below fails.
+            ' Set first so SendData stops spawning threads while this one runs. If opening the port
+            ' below fails, both flags are cleared so the next SendData starts a new thread.
             Me.ThreadStarted = True
             If Me.SerialPort Is Nothing OrElse Me.SerialPort.IsOpen = False Then
                 Dim Result As Integer
@@ -471,10 +475,14 @@ Namespace Omron
                     Result = Me.OpenCom()
                 Catch ex As Exception
                     Me.OnComError(New PlcComEventArgs(0, ex.Message))
+                    ThreadStarted = False
+                    StopThread = False
                     Exit Sub
                 End Try
                 If Result <> 0 Then
                     Me.CloseCom()
+                    ThreadStarted = False
+                    StopThread = False
                     Exit Sub
                 End If
             End If
@@ -483,7 +491,10 @@ Namespace Omron
                     If SendQue.Count > 0 Then
                         ' Peek, not Dequeue: the frame stays at the head and is resent on each
                         ' pass until it succeeds or is dropped.
-                        Dim fs As HostLinkFrame = SendQue.Peek
+                        Dim fs As HostLinkFrame
+                        SyncLock SendQue
+                            fs = SendQue.Peek
+                        End SyncLock
                         Dim Bytes() As Byte = fs.GetByteStream
                         If Not Bytes Is Nothing Then
                             NotReady = True
@@ -520,6 +531,7 @@ Namespace Omron
                                     End If
 
                                     Me.DelimiterReceived = False
+                                    Me.ChecksumFailed = False
 
                                     ' Intermediate chunks write 125+3 = 128 bytes: data, two
                                     ' checksum characters and CR.
@@ -539,10 +551,10 @@ Namespace Omron
                                         Me.SendRetries += 1
                                     End If
 
-                                    ' When fewer than 128 bytes remain, the next chunk is the
+                                    ' When 128 bytes or fewer remain, the next chunk is the
                                     ' last. For a 200-byte frame: after 125 bytes are sent, 75
                                     ' remain, so 75-4 = 71 data bytes go out as the final chunk.
-                                    If (Bytes.Length - BytesSent) < 128 Then
+                                    If (Bytes.Length - BytesSent) <= 128 Then
                                         BytesToSend = Bytes.Length - BytesSent - 4
                                     End If
 
@@ -574,7 +586,9 @@ Namespace Omron
                                 ' are dropped without an event.
                                 If Me.SendRetries > 2 Then
                                     Me.SendRetries = 0
-                                    Me.SendQue.Dequeue()
+                                    SyncLock SendQue
+                                        Me.SendQue.Dequeue()
+                                    End SyncLock
                                     If Bytes IsNot Nothing AndAlso Bytes.Length > 25 Then
                                         If Me.ChecksumFailed Then
                                             Me.OnComError(New PlcComEventArgs(-1, "Message send failure", _
@@ -593,11 +607,15 @@ Namespace Omron
                                 Me.ChecksumFailed = False
                             Else
                                 Me.SendRetries = 0
-                                SendQue.Dequeue()
+                                SyncLock SendQue
+                                    SendQue.Dequeue()
+                                End SyncLock
                             End If
                         Else
                             Try
-                                SendQue.Dequeue()
+                                SyncLock SendQue
+                                    SendQue.Dequeue()
+                                End SyncLock
                             Catch ex As Exception
 
                             End Try
@@ -620,7 +638,9 @@ Namespace Omron
                     Writer.Close()
                     ' Any other exception drops the head frame so the loop cannot retry it
                     ' forever.
-                    SendQue.Dequeue()
+                    SyncLock SendQue
+                        SendQue.Dequeue()
+                    End SyncLock
                 End Try
             Loop
             ' Both flags are reset so a later SendData can start a fresh thread.

@@ -24,6 +24,7 @@ Public Class HostLinkFrame
         End Get
         Set(value As Byte)
             m_UnitNumber = value
+            RefreshNotNeeded = False
         End Set
     End Property
     Private m_HeaderCode As String
@@ -32,10 +33,11 @@ Public Class HostLinkFrame
             Return m_HeaderCode
         End Get
         Set(value As String)
-            ' Length is tested before Trim; the first two characters are stored upper-cased, e.g.
+            ' Length is tested after Trim; the first two characters are stored upper-cased, e.g.
             ' "rd " gives "RD".
-            If value.Length >= 2 Then
+            If value.Trim.Length >= 2 Then
                 m_HeaderCode = value.Trim.Substring(0, 2).ToUpper(CultureInfo.CurrentCulture)
+                RefreshNotNeeded = False
             Else
                 Throw New Common.PLCDriverException("Host Link Header Code Must be 2 characters")
             End If
@@ -212,8 +214,9 @@ Public Class HostLinkFrame
     End Sub
 
     Public Function GetByteStream() As Byte()
-        ' After the first build every call returns the same cached array, so later property
-        ' changes are not included and changing the array alters what later callers get.
+        ' After a build every call returns the same cached array until UnitNumber or HeaderCode
+        ' is set, so changes to EncapsulatedData are not included and changing the array alters
+        ' what later callers get.
         If Not RefreshNotNeeded Then
             RefreshByteStream()
         End If
