@@ -168,8 +168,7 @@ Public Class ADSforTwinCAT
         ' BitConverter order.
         BitConverter.GetBytes(bytesToRead).CopyTo(readData, 8)
 
-        Dim LocalInvokeID As Integer = SendAMSPacket(ADSCommand.Read, readData, invokeID, ownerObjectID)
-        Return LocalInvokeID
+        Return SendAMSPacket(ADSCommand.Read, readData, invokeID, ownerObjectID)
     End Function
 
 
@@ -271,8 +270,7 @@ Public Class ADSforTwinCAT
             BitConverter.GetBytes(Convert.ToUInt32(bytesToWrite.Length)).CopyTo(WriteDataS, 8)
             bytesToWrite.CopyTo(WriteDataS, 12)
         Catch ex As Exception
-            Dim ee As New PLCDriverException(-21, "BitConvert " & ex.Message)
-            Throw ee
+            Throw New PLCDriverException(-21, "BitConvert " & ex.Message)
         End Try
         Try
             SendAMSPacket(ADSCommand.Write, WriteDataS, invokeID, ownerObjectID)
@@ -528,7 +526,7 @@ Public Class ADSforTwinCAT
 
     Public Property TargetIPAddress() As String
         Get
-            Return Me.m_IPAddress.ToString
+            Return Me.m_IPAddress
         End Get
         Set(ByVal value As String)
             Try
@@ -607,7 +605,6 @@ Public Class ADSforTwinCAT
     Protected Mac3 As UInt16
     Protected Mac4 As UInt16
     Protected m_IPAddress As String = "192.168.2.6"
-    Private m_NewIP As String
     Protected m_ServerNetID() As Byte = New Byte() {192, 168, 0, 1, 1, 1}
     Protected m_ServerPort As Integer = 801
     Protected m_myAMSNetID() As Byte = New Byte() {99, 99, CByte(Mac1 And &HFF), CByte(Mac2 And &HFF), 1, 1}
@@ -651,12 +648,6 @@ Public Class ADSforTwinCAT
     Private ThreadStarted As Boolean
     Private SendQueueThread As Thread
     Private SendRetries As Integer
-#End Region
-
-#Region "Communication Wrapper Functions"
-
-
-    Private ResponseWaitTicks As Integer
 #End Region
 
 #Region "IDisposable Support"

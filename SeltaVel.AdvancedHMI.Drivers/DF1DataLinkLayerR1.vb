@@ -219,7 +219,6 @@ Public Class DF1DataLinkLayerR1
         If e.StateObject.data.Length > 3 Then
             ' Responded is indexed by the low byte of the transaction number, so 9321 (&H2469)
             ' and 9577 (&H2569) share slot 105.
-            Dim TNS As Integer = e.StateObject.TransactionNumber
             Dim TNSIndex As Integer = e.StateObject.TransactionNumber And &HFF
             Responded(TNSIndex) = True
 
@@ -336,7 +335,7 @@ Public Class DF1DataLinkLayerR1
                 Dim r As New Random
                 ' The first value is a random number in 9320..9446. Later calls add 1. Any max
                 ' below 9320 sends the first call straight to 1.
-                NextTransactionNumber = Convert.ToInt32(r.Next(127)) + 9320
+                NextTransactionNumber = r.Next(127) + 9320
             Else
                 NextTransactionNumber += 1
             End If

@@ -36,7 +36,7 @@ Public Class EIPTransport
 
     Public Property IPAddress As String
         Get
-            Return m_IPAddress.ToString
+            Return m_IPAddress
         End Get
         Set(ByVal value As String)
             ' The text is kept as given, an IP address or a host name that connect resolves. A
@@ -190,8 +190,6 @@ Public Class EIPTransport
                 TCPSocket.EndConnect(ar)
             End If
         Catch ex As Exception
-            Dim ReturnCode As Integer = 0
-            ReturnCode = 0
         End Try
     End Sub
 
