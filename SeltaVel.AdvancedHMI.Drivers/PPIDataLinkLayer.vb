@@ -71,18 +71,18 @@ Public Class PPIDataLinkLayer
     ''' it is truncated not rolled.</remarks>
     Private Shared Function CalculateBCC(ByVal DataInput() As Byte) As Byte
         ' Sum of all bytes modulo 256, e.g. 200 + 100 = 300, and 300 And &HFF = 44.
-        Dim myInt As Integer = 0
+        Dim sum As Integer = 0
         For i As Integer = 0 To DataInput.Length - 1
-            myInt += DataInput(i)
+            sum += DataInput(i)
         Next
-        Return CType(myInt And &HFF, Byte)
+        Return CType(sum And &HFF, Byte)
     End Function
     Private Shared Function CalculateBCC(ByVal DataInput As Collections.ObjectModel.Collection(Of Byte)) As Byte
-        Dim myInt As Integer = 0
+        Dim sum As Integer = 0
         For i As Integer = 0 To DataInput.Count - 1
-            myInt += DataInput(i)
+            sum += DataInput(i)
         Next
-        Return CType(myInt And &HFF, Byte)
+        Return CType(sum And &HFF, Byte)
     End Function
 
 #End Region
@@ -126,13 +126,13 @@ Public Class PPIDataLinkLayer
         Next
 
         ' These tests scan the whole accumulated buffer, not just this event's bytes.
-        Dim DataStart As Short = CShort(ReceivedDataPacketBuilder.IndexOf(&HE5))
+        Dim AckPosition As Short = CShort(ReceivedDataPacketBuilder.IndexOf(&HE5))
         Dim DataStartExtended As Integer = ReceivedDataPacketBuilder.IndexOf(&H68)
-        Dim NotAcknowledged_App = ReceivedDataPacketBuilder.IndexOf(&H10)
+        Dim ShortFrameStart = ReceivedDataPacketBuilder.IndexOf(&H10)
 
         ' &HE5 is a single-byte ack; it counts only with no &H68 or &H10 buffered, so an &HE5
         ' inside a frame is not taken as an ack.
-        If DataStart >= 0 And DataStartExtended < 0 And NotAcknowledged_App < 0 Then  '' Ack
+        If AckPosition >= 0 And DataStartExtended < 0 And ShortFrameStart < 0 Then  '' Ack
             Me.Acknowledged = True
             Me.ReceivedDataPacketBuilder.Clear()
         End If
@@ -146,13 +146,13 @@ Public Class PPIDataLinkLayer
                 If ReceivedDataPacketBuilder.Count >= DataStartExtended + Me.ReceivedDataPacketBuilder(DataStartExtended + 1) + 6 AndAlso Me.ReceivedDataPacketBuilder(DataStartExtended + Me.ReceivedDataPacketBuilder(DataStartExtended + 1) + 5) = 22 Then
 
                     Me.PacketEnded = True
-                    ' myInt indexes the checksum; the LE bytes before it are the payload
+                    ' The checksum sits at ChecksumIndex; the LE bytes before it are the payload
                     ' ProcessReceivedData checks.
-                    Dim myInt As Integer = DataStartExtended + Me.ReceivedDataPacketBuilder(DataStartExtended + 1) + 4
-                    For k As Integer = DataStartExtended + 4 To myInt - 1
+                    Dim ChecksumIndex As Integer = DataStartExtended + Me.ReceivedDataPacketBuilder(DataStartExtended + 1) + 4
+                    For k As Integer = DataStartExtended + 4 To ChecksumIndex - 1
                         Me.ReceivedDataPacket.Add(Me.ReceivedDataPacketBuilder(k))
                     Next
-                    Me.ReceivedChecksum = Me.ReceivedDataPacketBuilder(myInt)
+                    Me.ReceivedChecksum = Me.ReceivedDataPacketBuilder(ChecksumIndex)
                     Me.ProcessReceivedData()
                     Me.PacketEnded = False
                     Me.ReceivedDataPacketBuilder.Clear()
@@ -163,7 +163,7 @@ Public Class PPIDataLinkLayer
         ' A short reply is six bytes, 10 DA SA FC checksum 16; function code 2 or 3 at index 3
         ' counts as a negative reply. Any other short reply is dropped too, unless an extended
         ' frame is still being built, so its bytes cannot hide a later ack.
-        If NotAcknowledged_App >= 0 And ReceivedDataPacketBuilder.Count = 6 Then
+        If ShortFrameStart >= 0 And ReceivedDataPacketBuilder.Count = 6 Then
             If Me.ReceivedDataPacketBuilder(3) = &H2 Or Me.ReceivedDataPacketBuilder(3) = &H3 Then  '' Error Response
                 Me.NotAcknowledged = True
                 Me.ReceivedDataPacketBuilder.Clear()
@@ -306,8 +306,7 @@ Public Class PPIDataLinkLayer
                     If Result = 0 Then '' communications established
                         Acknowledged = False
                         NotAcknowledged = False
-                        Dim aData() As Byte = New Byte(7) {1, 0, 6, 0, DeviceAddress, 255, 0, &H41}
-                        Dim Data() As Byte = aData
+                        Dim Data() As Byte = New Byte(7) {1, 0, 6, 0, DeviceAddress, 255, 0, &H41}
                         If Result = -6 Then Return Result
                         SerialPort.Write(Data, 0, Data.Length)
 
@@ -394,7 +393,7 @@ Public Class PPIDataLinkLayer
         ssData(1) = CByte(data.Length + 3)
         ssData(2) = ssData(1)
         ComData.CopyTo(ssData, 4)
-        ssData(ssData.Length - 2) = CType(BCC And &HFF, Byte)
+        ssData(ssData.Length - 2) = BCC
         ssData(ssData.Length - 1) = &H16
 
         Dim p As Integer = 0
@@ -456,12 +455,10 @@ Public Class PPIDataLinkLayer
         '' Create Start byte packet
         ssData(0) = &H10
         ComData.CopyTo(ssData, 1)
-        ssData(ssData.Length - 2) = CType(BCC And &HFF, Byte)
+        ssData(ssData.Length - 2) = BCC
         ssData(ssData.Length - 1) = &H16
 
-        Dim p As Integer = 0
         NotAcknowledged = True  '' Initial condition
-        Me.Acknowledged = False
         Me.Acknowledged = False
         Me.NotAcknowledged = False
         SerialPort.Write(ssData, 0, ssData.Length)

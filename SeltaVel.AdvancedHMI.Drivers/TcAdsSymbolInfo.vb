@@ -217,9 +217,9 @@ Public Class TcAdsSymbolInfo
         Dim lenName As UShort
         Dim lenType As UShort
         Dim lenComment As UShort
-        Dim startPosLastBracket As Integer
-        Dim closingPosSecondLastBracket As Integer
-        Dim closingPosLastBracket As Integer
+        Dim openBracketPosition As Integer
+        Dim rangeDotsPosition As Integer
+        Dim closeBracketPosition As Integer
         Dim startIdx As Integer
         Dim endIdx As Integer
         If byteStream.Length >= 8 Then
@@ -262,15 +262,15 @@ Public Class TcAdsSymbolInfo
             If IsArray Then
                 ' Only the first "[", ".." and "]" are searched, so a multi-dimensional type
                 ' counts its first dimension only.
-                closingPosSecondLastBracket = m_Type.IndexOf("..")
-                startPosLastBracket = m_Type.IndexOf("[")
-                closingPosLastBracket = m_Type.IndexOf("]")
+                rangeDotsPosition = m_Type.IndexOf("..")
+                openBracketPosition = m_Type.IndexOf("[")
+                closeBracketPosition = m_Type.IndexOf("]")
                 ' The brackets and range must appear in the order [ .. ], or ArrayElements keeps
                 ' its previous value. Example: "ARRAY [0..9] OF INT" gives startIdx 0 and endIdx
                 ' 10, so there are 10 elements.
-                If startPosLastBracket > 0 AndAlso closingPosSecondLastBracket > 0 AndAlso closingPosLastBracket > closingPosSecondLastBracket AndAlso closingPosLastBracket > startPosLastBracket Then
-                    startIdx = CInt(m_Type.Substring(startPosLastBracket + 1, closingPosSecondLastBracket - startPosLastBracket))
-                    endIdx = CInt(m_Type.Substring(closingPosSecondLastBracket + 2, closingPosLastBracket - closingPosSecondLastBracket - 2)) + 1
+                If openBracketPosition > 0 AndAlso rangeDotsPosition > 0 AndAlso closeBracketPosition > rangeDotsPosition AndAlso closeBracketPosition > openBracketPosition Then
+                    startIdx = CInt(m_Type.Substring(openBracketPosition + 1, rangeDotsPosition - openBracketPosition))
+                    endIdx = CInt(m_Type.Substring(rangeDotsPosition + 2, closeBracketPosition - rangeDotsPosition - 2)) + 1
                     Me.ArrayElements = endIdx - startIdx
                 End If
             End If

@@ -477,7 +477,7 @@ Public Class ModbusRTUDataLinkLayer
         Dim SendLoopCounter As Integer
         Dim timeout As Integer
         ThreadStarted = True
-        Dim SendData As SendQuePacket = Nothing
+        Dim currentPacket As SendQuePacket = Nothing
         If SerialPort Is Nothing OrElse Not SerialPort.IsOpen Then
             Dim ReturnCode As Integer
             Try
@@ -509,10 +509,10 @@ Public Class ModbusRTUDataLinkLayer
         Do While Not StopThread
             Try
                 If SendQue.Count > 0 Then
-                    SendQue.TryPeek(SendData)
-                    If SendData IsNot Nothing AndAlso SendData.Data IsNot Nothing Then
-                        CurrentTransactionID = SendData.TransactionNumber
-                        CurrentOwnerObjectID = SendData.OwnerObjectID
+                    SendQue.TryPeek(currentPacket)
+                    If currentPacket IsNot Nothing AndAlso currentPacket.Data IsNot Nothing Then
+                        CurrentTransactionID = currentPacket.TransactionNumber
+                        CurrentOwnerObjectID = currentPacket.OwnerObjectID
                         LastWriteTick = DateTime.Now.Ticks
                         ' The gap is measured from the last received byte, so a request never
                         ' starts within 3.5 character times of the previous reply.
@@ -529,7 +529,7 @@ Public Class ModbusRTUDataLinkLayer
                         End SyncLock
                         ChecksumFailed = False
                         ResponseReceived = False
-                        SerialPort.Write(SendData.Data, 0, SendData.Data.Length)
+                        SerialPort.Write(currentPacket.Data, 0, currentPacket.Data.Length)
                         SendLoopCounter = 0
                         ' Counts are in loops of SleepTime ms: 1500 loops to wait for the first
                         ' byte, then a fresh 600 loops once any byte arrives. Example: SleepTime 2
@@ -550,7 +550,7 @@ Public Class ModbusRTUDataLinkLayer
                             SendRetries += 1
                             If SendRetries >= 2 Then
                                 SendRetries = 0
-                                SendQue.TryDequeue(SendData)
+                                SendQue.TryDequeue(currentPacket)
                                 If ChecksumFailed Then
                                     OnComError(New PlcComEventArgs(-5, "Message send failure", CType(CurrentTransactionID, UInt16), CurrentOwnerObjectID))
 
@@ -560,11 +560,11 @@ Public Class ModbusRTUDataLinkLayer
                             End If
                         Else
                             SendRetries = 0
-                            SendQue.TryDequeue(SendData)
+                            SendQue.TryDequeue(currentPacket)
                         End If
                     Else
                         ' Head entries without data are removed without being sent.
-                        SendQue.TryDequeue(SendData)
+                        SendQue.TryDequeue(currentPacket)
                     End If
                 Else
                     Thread.Sleep(5)
@@ -577,7 +577,7 @@ Public Class ModbusRTUDataLinkLayer
                     Dim Counter As Integer
                     Try
                         Do Until SendQue.IsEmpty Or Counter >= 100
-                            SendQue.TryDequeue(SendData)
+                            SendQue.TryDequeue(currentPacket)
                             Counter += 1
                         Loop
                         OpenCom()
@@ -592,7 +592,7 @@ Public Class ModbusRTUDataLinkLayer
                     sw.WriteLine("SendQueProcessor-" & ex.Message)
                     sw.Close()
                 End Using
-                SendQue.TryDequeue(SendData)
+                SendQue.TryDequeue(currentPacket)
             End Try
         Loop
         ' Clearing both flags lets a later SendData start a new thread.

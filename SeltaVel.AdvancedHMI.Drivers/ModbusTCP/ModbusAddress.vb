@@ -158,9 +158,9 @@ Namespace ModbusTCP
                 End If
                 ' The first digit picks the data table and the rest is a one-based number, so
                 ' "40010" means element 9 with read code 3.
-                Dim parsing As Integer = CInt(m_Address.Substring(0, 1))
+                Dim dataTable As Integer = CInt(m_Address.Substring(0, 1))
                 m_Element = CInt(Address.Substring(1)) - 1
-                Select Case parsing
+                Select Case dataTable
                     ' 0 is coils, 1 is discrete inputs and 3 is input registers. Types 1 and 3 set
                     ' the multiple-write code to 0.
                     Case 0

@@ -16,7 +16,7 @@ Namespace Omron
     Public Class HostLinkDataLinkLayer
         Implements IDisposable
 
-#Region "Deconding Layer events"
+#Region "Decoding Layer events"
         ' Define an event to signal the arrival of a new packet.
         Public Event DataReceived As EventHandler(Of PlcComEventArgs)
         Public Event ComError As EventHandler(Of PlcComEventArgs)
@@ -171,11 +171,6 @@ Namespace Omron
 
         Public ReadOnly Property SendQueDepth() As Integer
             Get
-                If Me.SendQueueThread IsNot Nothing Then
-                    If Me.SendQueueThread.IsAlive = False Then
-                        Dim TempInt As Integer = 0
-                    End If
-                End If
                 Return Me.SendQue.Count
             End Get
         End Property
@@ -247,12 +242,12 @@ Namespace Omron
                 Return
             End If
 
-            Dim ErrorMessage As String = ChrW(CurrentDataPacket.Item(CheckSumPosition)) _
+            Dim CheckSumText As String = ChrW(CurrentDataPacket.Item(CheckSumPosition)) _
                 & ChrW(CurrentDataPacket.Item(CheckSumPosition + 1))
 
             Dim ActualCheckSum As UInt16
             Try
-                ActualCheckSum = CalculationsAndConversions.HexToByte(ErrorMessage)
+                ActualCheckSum = CalculationsAndConversions.HexToByte(CheckSumText)
             Catch ex As Exception
                 Me.OnComError(New PlcComEventArgs(0, "Invalid checksum character"))
                 Return
@@ -320,13 +315,13 @@ Namespace Omron
                                 Me.OnComError(New PlcComEventArgs(0, "Invalid Host Link Packet Received"))
                                 Exit Sub
                             End If
-                            Dim DestArrayChecksum As Byte = DestArray(9)
+                            Dim ServiceID As Byte = DestArray(9)
                             Dim ControlCode As Byte = DestArray(0)
                             ' Only replies whose first byte has bit 0x40 set raise DataReceived.
                             ' Others clear nothing, so the send loop keeps waiting and eventually
                             ' retries.
                             If (ControlCode And 64) > 0 Then
-                                Dim Args As New PlcComEventArgs(DestArray, "", CType(DestArrayChecksum, UInt16))
+                                Dim Args As New PlcComEventArgs(DestArray, "", CType(ServiceID, UInt16))
                                 NotReady = False
                                 Me.OnDataReceived(Args)
                             End If
@@ -450,14 +445,14 @@ Namespace Omron
         End Function
 
         Public Function SendFinsFrame(ByVal ff As FINSFrame) As Integer
-            Dim z() As Byte = ff.GetBytes()
+            Dim FinsBytes() As Byte = ff.GetBytes()
 
             Dim HexOutputString As String
             ' Each byte becomes two ASCII hex characters, so a 5-byte FINS frame yields 10
             ' characters wrapped in an "FA" Host Link frame.
-            Dim OutputArray(((z.Length * 2) - 1)) As Byte
-            For Count As Integer = 0 To z.Length - 1
-                HexOutputString = (CalculationsAndConversions.ByteToHex(z(Count)))
+            Dim OutputArray(((FinsBytes.Length * 2) - 1)) As Byte
+            For Count As Integer = 0 To FinsBytes.Length - 1
+                HexOutputString = (CalculationsAndConversions.ByteToHex(FinsBytes(Count)))
                 OutputArray(Count * 2) = System.Text.Encoding.ASCII.GetBytes(HexOutputString.Substring(0, 1))(0)
                 OutputArray((Count * 2) + 1) = System.Text.Encoding.ASCII.GetBytes(HexOutputString.Substring(1, 1))(0)
             Next
@@ -569,13 +564,11 @@ Namespace Omron
                             End If
 
                             Me.ResponseWaitTicks = 0
-                            Dim j As Integer = 0
                             If Me.InterPacketDelay IsNot Nothing Then
                                 ' Same 1.125 s reply window as for chunk acknowledgements.
                                 Do While Me.ResponseWaitTicks < 75 AndAlso NotReady AndAlso Not ChecksumFailed
                                     System.Threading.Thread.Sleep(15)
                                     Me.ResponseWaitTicks += 1
-                                    j += 1
                                 Loop
                             End If
                             If Me.NotReady OrElse Me.ChecksumFailed Then
@@ -674,15 +667,11 @@ Namespace Omron
         Private GetNumberLock As New Object
         Public Function GetNextTransactionNumber(ByVal max As Integer) As Integer
             SyncLock GetNumberLock
-                Do
-                    NextTransactionNumber += 1
-                    ' Values whose low byte is zero are skipped. With max 1000, 255 is followed by
-                    ' 257; with max 255, 255 is followed by 1.
-                    If (NextTransactionNumber And 255) = 0 Then NextTransactionNumber += 1
-                    If NextTransactionNumber > max Then NextTransactionNumber = 1
-                    Dim Matched As Boolean = False
-                    If Not Matched Then Exit Do
-                Loop
+                NextTransactionNumber += 1
+                ' Values whose low byte is zero are skipped. With max 1000, 255 is followed by
+                ' 257; with max 255, 255 is followed by 1.
+                If (NextTransactionNumber And 255) = 0 Then NextTransactionNumber += 1
+                If NextTransactionNumber > max Then NextTransactionNumber = 1
                 Return NextTransactionNumber
             End SyncLock
         End Function

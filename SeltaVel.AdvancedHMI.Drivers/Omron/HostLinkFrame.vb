@@ -204,8 +204,8 @@ Public Class HostLinkFrame
         ' them nor '*'.
         If CBool(String.Compare(m_HeaderCode, "**")) Then
             ' Possible HMI to Host, add check sum if not understatement
-            Dim csDec As String = Common.CalculationsAndConversions.ByteToHex(Common.CalculationsAndConversions.FrameCheckSequence(FullPacket, FullPacket.Count))
-            FullPacket.AddRange(System.Text.Encoding.ASCII.GetBytes(csDec.Substring(startIndex:=0, length:=2)))
+            Dim checkSumHex As String = Common.CalculationsAndConversions.ByteToHex(Common.CalculationsAndConversions.FrameCheckSequence(FullPacket, FullPacket.Count))
+            FullPacket.AddRange(System.Text.Encoding.ASCII.GetBytes(checkSumHex.Substring(startIndex:=0, length:=2)))
             FullPacket.Add(&H2A)
         End If
         FullPacket.Add(&HD)
