@@ -386,9 +386,6 @@ Namespace Omron
                 Else
                     ' With a baud rate of zero no port is created or opened, so the send is
                     ' refused.
-                    If OpenCom <> 0 Then
-                        If Me.SerialPort.IsOpen Then Me.SerialPort.Close()
-                    End If
                     Throw New PLCDriverException("Baud Rate Cannot be 0")
                 End If
                 ' Drops stale input so the first reply is not mixed with old bytes.
